@@ -1,0 +1,54 @@
+using System;
+using System.Collections.Generic;
+using System.Threading.Tasks;
+
+namespace Emailer
+{
+    public static class EmailManager
+    {
+        private static List<Action> pending_mails_pool = new List<Action>();
+
+        private static bool isRunning = false;
+
+        public static void send_mail(Action envio_correo, bool synchronous)
+        {
+            pending_mails_pool.Add(envio_correo);
+
+            if (isRunning == false)
+            {
+                Task t = new Task(correr_tarea);
+                t.Start();
+            }
+
+        }
+
+        private static void correr_tarea()
+        {
+
+            isRunning = true;
+            while (pending_mails_pool.Count > 0)
+            {
+                Action action = pending_mails_pool[0];
+                try
+                {
+
+                    Task _send_message = Task.Run(action);
+
+                    _send_message.Wait();
+                }
+                catch (Exception ex)
+                {
+                }
+                try
+                {
+                    pending_mails_pool.Remove(action);
+                }
+                catch (Exception)
+                {
+                }
+            }
+
+            isRunning = false;
+        }
+    }
+}

@@ -1,0 +1,8 @@
+namespace Emailer
+{
+    public interface ILog
+    {
+       void Register(string data, int tipo);
+
+    }
+}
