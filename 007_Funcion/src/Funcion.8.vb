@@ -2,6 +2,13 @@ Imports System.Data.SqlClient
 
 Partial Public Class Funcion
 
+    ''' <summary>
+    ''' Stock from the last inventory up to the day before fecha.
+    ''' </summary>
+    Public Function CalcularStockAntesFecha(ByVal codProducto As Long, ByVal fecha As String, ByVal codEmpresa As Long, ByVal CODPOLLITO As Long, ByVal CODPOLLO As Long, Optional ByVal codSucursal As Long = Nothing) As Decimal
+        Return CalcularStockDesdeFecha(codProducto, "", CDate(fecha).AddDays(-1).ToShortDateString, codEmpresa, CODPOLLITO, CODPOLLO, codSucursal)
+    End Function
+
     Public Function CalcularStockDesdeFecha(ByVal codProducto As Long, ByVal desdeFecha As String, ByVal Hastafecha As String, ByVal codEmpresa As Long, ByVal CODPOLLITO As Long, ByVal CODPOLLO As Long, Optional ByVal codSucursal As Long = Nothing) As Decimal
         Dim Cantidad As Decimal
         Dim selectInicial As String
