@@ -80,6 +80,7 @@ Public Class CierreCaja
                 importe = dtSaldo.Rows(i).Item("Importe")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")
+                moneda = dtSaldo.Rows(i).Item("CodMoneda")
                 sql = ""
                 ' The opening balance is the PRIORIDAD = 1 income of this method, currency,
                 ' register and day, or 0 when there is none. If more than one such row exists, the
@@ -202,6 +203,7 @@ Public Class CierreCaja
                 importe = dtSaldo.Rows(i).Item("Importe")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")
+                moneda = dtSaldo.Rows(i).Item("CodMoneda")
                 ' The audit detail shows the amount as entered, in its local format, not the
                 ' converted value.
                 detalle = detalle & "Cobro en Caja: " & dtSaldo.Rows(i).Item("Forcobro") & " | "

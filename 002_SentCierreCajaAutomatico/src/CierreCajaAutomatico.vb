@@ -67,6 +67,7 @@ Public Class CierreCajaAutomatico
                 importe = dtSaldo.Rows(i).Item("Importe")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")
+                moneda = dtSaldo.Rows(i).Item("CodMoneda")
                 sql = ""
                 sql = "DECLARE @SALDOINICIAL NUMERIC(18,5) " & _
                   "SET @SALDOINICIAL = ISNULL((" & _
@@ -171,6 +172,7 @@ Public Class CierreCajaAutomatico
                 importe = dtSaldo.Rows(i).Item("Importe")
                 importe = importe.Replace(".", "")
                 importe = importe.Replace(",", ".")
+                moneda = dtSaldo.Rows(i).Item("CodMoneda")
                 concepto &= "Cobro en Caja: " & dtSaldo.Rows(i).Item("Forcobro") & " | "
                 concepto &= "Importe: " & dtSaldo.Rows(i).Item("Importe") & " | "
                 sql = ""

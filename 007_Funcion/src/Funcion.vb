@@ -5,7 +5,7 @@ Imports System.Globalization
 Partial Public Class Funcion
     Dim ser As New ABD
     Dim sql As String
-    Dim cmd As SqlCommand
+    Dim cmd As New SqlCommand
     Dim ds As DataSet
     Dim dr As SqlDataReader
     Dim da As SqlDataAdapter
