@@ -2,7 +2,7 @@
 # Installs what the build and the tests need on a clean Debian 12 machine (as root). Safe to run twice.
 set -euo pipefail
 need=""
-for p in mono-complete xvfb xauth postgresql-15 iproute2 util-linux; do
+for p in mono-complete xvfb xauth postgresql-15 iproute2 util-linux dnsmasq-base openssl ca-certificates-mono; do
   dpkg -s "$p" >/dev/null 2>&1 || need="$need $p"
 done
 if [ -n "$need" ]; then

@@ -10,7 +10,8 @@ fi
 ip link set lo up
 export LANG=es_PY.UTF-8 MONO_IOMAP=all
 stubs/start-sqlserver.sh start
-trap 'stubs/start-sqlserver.sh stop' EXIT
+trap 'stubs/start-sqlserver.sh stop; stubs/start-mail.sh stop' EXIT
+stubs/start-mail.sh start
 log=$(mktemp)
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 status=0

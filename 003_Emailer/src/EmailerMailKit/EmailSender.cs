@@ -82,7 +82,7 @@ namespace EmailerMailKit
                     _smtpClient.Credentials.GetCredential(_smtpClient.Host, _smtpClient.Port, null).Password);
 
                 client.Send(Mess);
-                client.DisconnectAsync(true);
+                client.Disconnect(true);
             }
         }
 
@@ -195,7 +195,7 @@ namespace EmailerMailKit
                 client.Send(Mess);
                 log += "--Correo Enviado \n";
                 log += "--Se procederá a desconectar del servidor \n";
-                client.DisconnectAsync(true);
+                client.Disconnect(true);
                 log += "--Desconectado Correctamente \n";
             }
         }

@@ -1,0 +1,121 @@
+// Jobs 10-15 (003_Emailer) against the SMTP and DNS stand-ins that stubs/start-mail.sh starts inside test.sh's namespace.
+using System;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Threading;
+using System.Threading.Tasks;
+using Emailer;
+using MimeKit;
+using Xunit;
+
+public class EmailerTests
+{
+    const string Buzon = "/tmp/erp-mail/mail", Usuario = "erp@erp.test", Clave = "clave";
+    static readonly string[] CcL = { "cc1@erp.test", "cc2@erp.test" }, BccL = { "oc1@erp.test", "oc2@erp.test" };
+    static readonly string Para = "ana@erp.test, beto@erp.test", Cc = string.Join(", ", CcL), Bcc = string.Join(", ", BccL);
+    static readonly ConfiguracionCorreo Config = new ConfiguracionCorreo
+    { host = "localhost", puerto = 2525, CredencialMail = Usuario, CredencialPassword = Clave, CorreoDeEnvio = Usuario };
+
+    class Log : ILog { public string Texto = ""; public void Register(string data, int tipo) { lock (this) Texto += data; } }
+
+    static string[] Adjuntos(string prueba)
+    {
+        var dir = Directory.CreateDirectory("/tmp/erp-mail/" + prueba).FullName;
+        return new[] { "factura.pdf", "detalle.txt" }.Select(n => { var p = Path.Combine(dir, n); File.WriteAllText(p, prueba + " " + n); return p; }).ToArray();
+    }
+
+    static Correo Nuevo(string asunto, string[] adjuntos) => new Correo
+    { Destinatario = Para, CC = new[] { "cc1@erp.test", " ", "cc2@erp.test" }, BCC = BccL, Asunto = asunto, Body = "<p>Hola</p>", Adjuntos = adjuntos };
+
+    static bool Espera(Func<bool> listo) { for (int i = 0; i < 150 && !listo(); i++) Thread.Sleep(100); return listo(); }
+
+    // The delivered mail with this subject, checked for From, To, Cc, envelope recipients (BCC), port, TLS and the two attachments.
+    static MimeMessage Entregado(string asunto, string para, string cc, string bcc, bool tls = true, int puerto = 2525)
+    {
+        MimeMessage m = null;
+        Assert.True(Espera(() => (m = Directory.GetFiles(Buzon, "*.eml").Select(f => MimeMessage.Load(f)).FirstOrDefault(x => x.Subject == asunto)) != null), asunto + " no llegó");
+        Func<InternetAddressList, string> dirs = l => string.Join(", ", l.Mailboxes.Select(x => x.Address));
+        Assert.Equal(Usuario, dirs(m.From));
+        Assert.Equal(para, dirs(m.To));
+        Assert.Equal(cc, dirs(m.Cc));
+        Assert.Empty(m.Bcc);
+        Assert.Equal(string.Join(", ", para, cc, bcc), m.Headers["X-Envelope-To"]);
+        Assert.Equal(puerto + (tls ? " yes" : " no"), m.Headers["X-Port"] + " " + m.Headers["X-Tls"]);
+        Assert.Contains("Hola", m.HtmlBody);
+        Assert.Equal(new[] { "factura.pdf", "detalle.txt" }, m.Attachments.Select(a => ((MimePart)a).FileName));
+        return m;
+    }
+
+    [Fact]
+    public void Job10_EnviarConLog()
+    {
+        var adjuntos = Adjuntos("j10");
+        var log = "";
+        Nuevo("J10", adjuntos).Enviar(Config, ref log, true);
+        Entregado("J10", Para, Cc, Bcc);
+        Assert.Contains("Para = " + Para, log);
+        Assert.Contains("--Con copia = " + Cc, log);
+        Assert.Contains("--Correo Enviado", log);
+        Assert.DoesNotContain("Error", log);
+        Assert.False(adjuntos.Any(File.Exists));
+    }
+
+    [Fact]
+    public void Job11_EnviarSinLog()
+    {
+        var adjuntos = Adjuntos("j11");
+        Nuevo("J11", adjuntos).Enviar(Config, false);
+        Entregado("J11", Para, Cc, Bcc);
+        Assert.True(adjuntos.All(File.Exists));
+    }
+
+    [Fact]
+    public async Task Job12_EnviarAsync()
+    {
+        var log = new Log();
+        var adjuntos = Adjuntos("j12");
+        await Nuevo("J12 acuse", adjuntos).EnviarAsync(Config, log, 10, true, true);
+        Assert.Equal(Usuario, Entregado("J12 acuse", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);
+        Assert.True(Espera(() => !adjuntos.Any(File.Exists)));
+        await Nuevo("J12", Adjuntos("j12b")).EnviarAsync(Config, log, 10, false);
+        Assert.Null(Entregado("J12", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);
+        Assert.True(Espera(() => log.Texto.Split(new[] { "--Desconectado Correctamente" }, StringSplitOptions.None).Length == 3), log.Texto);
+        Assert.Contains("--Correo Enviado", log.Texto);
+        Assert.DoesNotContain("Falle", log.Texto);
+    }
+
+    [Fact]
+    public async Task Job13_MailKitEmailSender()
+    {
+        var envio = new EmailerMailKit.EmailSender(new System.Net.Mail.SmtpClient("localhost", 2525) { Credentials = new NetworkCredential(Usuario, Clave) }, Usuario);
+        envio.SendEmail("ana@erp.test", "J13 puerto 25", "<p>Hola</p>", Cc, Bcc, Adjuntos("j13"));
+        Entregado("J13 puerto 25", "ana@erp.test", Cc, Bcc, puerto: 25);
+        var log = new Log();
+        await envio.SendEmailAsync(Para, "J13", "<p>Hola</p>", CcL, BccL, Adjuntos("j13b"), log, 10);
+        Assert.Null(Entregado("J13", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);
+        Assert.Contains("--Desconectado Correctamente", log.Texto);
+    }
+
+    [Fact]
+    public void Job14_NetMailEmailSender()
+    {
+        var smtp = new System.Net.Mail.SmtpClient("localhost", 2525) { Credentials = new NetworkCredential(Usuario, Clave) };
+        new Emailer.EmailSender(smtp, Usuario).SendEmail(Para, "J14 simple", "<p>Hola</p>", "cc1@erp.test", "oc1@erp.test", Adjuntos("j14"));
+        Entregado("J14 simple", Para, "cc1@erp.test", "oc1@erp.test", tls: false);
+        new Emailer.EmailSender(smtp, Usuario).SendEmail(Para, "J14 ssl", "<p>Hola</p>", CcL, BccL, Adjuntos("j14b"));
+        Entregado("J14 ssl", Para, Cc, Bcc);
+    }
+
+    [Fact]
+    public void Job15_IsValidHost()
+    {
+        var validador = new ValidadorDeCorreo();
+        var bien = validador.IsValidHost(new ValidadorDeCorreo.Request("ventas@erp.test"));
+        Assert.True(bien.IsValid, bien.Message);
+        Assert.Equal("Host correcto.", bien.Message);
+        var mal = validador.IsValidHost(new ValidadorDeCorreo.Request("ventas@vacio.erp.test"));
+        Assert.False(mal.IsValid);
+        Assert.Equal("El host vacio.erp.test del correo ventas@vacio.erp.test no existe.", mal.Message);
+    }
+}
