@@ -3,7 +3,7 @@
 # over a private PostgreSQL 15 cluster (unix socket only, run as user postgres) in ${ERP_STATE}, default
 # ${TMPDIR:-/tmp}/erp-sqlserver. "start" builds the stand-in if needed, (re)starts both on an empty database
 # erp and loads database/schema.sql through the stand-in (stubs/sqlcmd.cs under Mono). Run as root.
-# Usage: start-sqlserver.sh start|stop
+# Usage: start-sqlserver.sh start [more.sql ...] | stop   (the extra files load after the schema)
 set -euo pipefail
 here="$(cd "$(dirname "$0")" && pwd)"
 st="${ERP_STATE:-${TMPDIR:-/tmp}/erp-sqlserver}" port="${ERP_SQL_PORT:-14330}"
@@ -44,4 +44,5 @@ if [ ! -f "$st/sqlcmd.exe" ] || [ "$here/sqlcmd.cs" -nt "$st/sqlcmd.exe" ]; then
   mcs -nologo -r:System.Data.dll -out:"$st/sqlcmd.exe" "$here/sqlcmd.cs"
 fi
 mono "$st/sqlcmd.exe" "$cs" "$here/../database/schema.sql"
+for f in "${@:2}"; do mono "$st/sqlcmd.exe" "$cs" "$f"; done
 echo "$cs"
