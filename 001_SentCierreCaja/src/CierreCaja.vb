@@ -182,7 +182,7 @@ Public Class CierreCaja
             sql = ""
             sql = "DECLARE @ULTIMAFECHA AS DATETIME " &
                   "SET @ULTIMAFECHA = " &
-                  " (SELECT FECHAAPERTURA FROM APERTURACAJA WHERE CODAPERTURA = " & codApertura & " )" &
+                  " (SELECT FECHAAPERTURA FROM APERTURACAJA WHERE CODAPERTURA = " & codApertura & " AND NUMCAJA = " & numCaja & " )" &
                   "INSERT INTO CAJACIERRE(NUMCIERRE, NUMCAJA, CODUSUARIO, " &
                   "CODEMPRESA, CODCOBRADOR, FECAPERTURA, FECCIERRE, FECGRA,codApertura) " &
                   "VALUES(" & numCierreCaja & ", " & numCaja & ", " & codUsuario &

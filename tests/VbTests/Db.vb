@@ -1,0 +1,35 @@
+' The tests' own SQL (master data and checks) through plain SqlClient, on the connection setting "BD".
+Imports System.Data.SqlClient
+
+Public Module Db
+    ''' <summary>Rows of sql, whose values are passed as @p0, @p1, ...</summary>
+    Public Function Table(sql As String, ParamArray values() As Object) As DataTable
+        Dim cnn = New BD.ABD().Abrir()
+        Try
+            Dim da As New SqlDataAdapter(sql, cnn)
+            For i = 0 To values.Length - 1
+                da.SelectCommand.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Dim t As New DataTable
+            da.Fill(t)
+            Return t
+        Finally
+            cnn.Close()
+        End Try
+    End Function
+
+    Public Function Scalar(sql As String, ParamArray values() As Object) As Object
+        Return Table(sql, values).Rows(0)(0)
+    End Function
+
+    Public Sub Exec(sql As String, ParamArray values() As Object)
+        Table(sql, values)
+    End Sub
+
+    ''' <summary>INSERT of one or more rows; v holds the rows' values one after the other.</summary>
+    Public Sub Ins(tabla As String, columnas As String, ParamArray v() As Object)
+        Dim n = columnas.Split(","c).Length
+        Dim filas = Enumerable.Range(0, v.Length \ n).Select(Function(r) "(" & String.Join(",", Enumerable.Range(r * n, n).Select(Function(i) "@p" & i)) & ")")
+        Exec("INSERT INTO " & tabla & " (" & columnas & ") VALUES " & String.Join(",", filas), v)
+    End Sub
+End Module
