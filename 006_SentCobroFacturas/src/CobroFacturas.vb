@@ -133,7 +133,7 @@ Public Class CobroFacturas
                 strImporte = strImporte.Replace(",", ".")
                 ' This is a plain sum of the amounts as entered, with no quote applied. For
                 ' example 100.000 and 50.000 give 150000. It feeds only the audit row.
-                importeFormaCobro = importeFormaCobro + CDec(strImporte)
+                importeFormaCobro = importeFormaCobro + Decimal.Parse(strImporte, Globalization.CultureInfo.InvariantCulture)
 
                 sql = "" : sql =
                        " INSERT INTO CAJAFORMACOBRO(CODFORMACOBRO, CODINGRESO, CODFORCOBRO, 
@@ -329,7 +329,7 @@ Public Class CobroFacturas
                 strImporte = dtformacobro.Rows(k).Item("ImporteFormaCobro")
                 strImporte = strImporte.Replace(".", "")
                 strImporte = strImporte.Replace(",", ".")
-                importeFormaCobro = importeFormaCobro + CDec(strImporte)
+                importeFormaCobro = importeFormaCobro + Decimal.Parse(strImporte, Globalization.CultureInfo.InvariantCulture)
             Next
             ' Detail rows keyed by CODFORMACOBRO go first, then the payment methods and invoices,
             ' and the header last. This mirrors the insert order in reverse.

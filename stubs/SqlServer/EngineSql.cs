@@ -22,7 +22,7 @@ public sealed partial class Session
         public override void Visit(TSqlFragment f)
         {
             if (f is VariableReference or GlobalVariableExpression or FunctionCall or CastCall or ConvertCall or BinaryExpression
-                or ParameterlessCall or BooleanComparisonExpression or QuerySpecification { TopRowFilter: not null }
+                or ParameterlessCall or BooleanComparisonExpression or LikePredicate or QuerySpecification { TopRowFilter: not null }
                 or SchemaObjectName { SchemaIdentifier: not null } || f is SelectScalarExpression { ColumnName: not null } se
                 && (se.ColumnName.Identifier == null || se.ColumnName.FirstTokenIndex < se.Expression.FirstTokenIndex)) // 'alias', alias = expr
             {
@@ -90,6 +90,9 @@ public sealed partial class Session
                 return "(" + R(b.FirstExpression) + " || " + R(b.SecondExpression) + ")";
             case BooleanComparisonExpression { ComparisonType: BooleanComparisonType.NotLessThan or BooleanComparisonType.NotGreaterThan } b:
                 return R(b.FirstExpression) + (b.ComparisonType == BooleanComparisonType.NotLessThan ? " >= " : " <= ") + R(b.SecondExpression);
+            case LikePredicate lp: // as in SQL Server, the trailing blanks of a CHAR value don't take part
+                return "CAST(" + R(lp.FirstExpression) + " AS text)" + (lp.NotDefined ? " NOT" : "") + " LIKE " + R(lp.SecondExpression)
+                    + (lp.EscapeExpression != null ? " ESCAPE " + R(lp.EscapeExpression) : "");
             case QuerySpecification q:
                 return Emit(q.FirstTokenIndex, q.LastTokenIndex, ex, q.TopRowFilter) + " LIMIT " + R(q.TopRowFilter.Expression);
             case SelectScalarExpression se:
