@@ -16,7 +16,7 @@ log=$(mktemp)
 runner=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
 status=0
 for t in tests/VbTests/bin/Debug/net48/VbTests.dll tests/CsTests/bin/Debug/net48/CsTests.dll; do
-  xvfb-run -a mono "$runner" "$t" -noshadow "$@" | tee -a "$log" || status=1
+  timeout 1800 xvfb-run -a mono "$runner" "$t" -noshadow "$@" | tee -a "$log" || status=1
 done
 # One closing line for both assemblies: "N passed, N failed".
 awk -F'[:,]' '/Total: /{t+=$2; f+=$4+$6; s+=$8} END{print t-f-s " passed, " f " failed, " s " skipped"}' "$log"
