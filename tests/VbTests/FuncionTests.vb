@@ -30,13 +30,6 @@ Public Class FuncionTests
             Ins("TIPOPAGODE", "CODTIPOPAGODE, DESTIPOPAGODE", 791, "CONTADO 790")
             Ins("PROCESADORATARJETA", "CODPROCESADORATARJETA, DESPROCESADORATARJETA", 791, "BANCARD 790")
         End Sub
-
-        ''' <summary>INSERT of one or more rows; v holds the rows' values one after the other.</summary>
-        Private Shared Sub Ins(tabla As String, columnas As String, ParamArray v() As Object)
-            Dim n = columnas.Split(","c).Length
-            Dim filas = Enumerable.Range(0, v.Length \ n).Select(Function(r) "(" & String.Join(",", Enumerable.Range(r * n, n).Select(Function(i) "@p" & i)) & ")")
-            Exec("INSERT INTO " & tabla & " (" & columnas & ") VALUES " & String.Join(",", filas), v)
-        End Sub
     End Class
 
     Dim f As New Funcion.Funcion
