@@ -131,23 +131,27 @@ Public Class CierreCajaTests
         Assert.Equal({True, False}, {c.VerificarCierreAPERTURA(caja, 100 + p, "", "", ap), c.VerificarCierreAPERTURA(caja, 100 + p, "", "", 999999)})
     End Sub
 
-    <Theory, InlineData(1), InlineData(2)>
-    Public Sub FormasCobroDelCierre(p As Integer)
-        Dim c = Parte(p), caja = 105 + 10 * p, t As New DataTable
-        Assert.True(c.RealizarCierre(caja, 100 + p, 1, 100 + p, "10/12/2025", Saldos(p), 101))
-        Using dr As SqlClient.SqlDataReader = c.DsRecorrerFormasCobroCierre(caja, 100 + p, "10/12/2025")
+    ' The reader's rows, each as fila writes it, in order; the reader is closed.
+    Private Shared Function Filas(dr As SqlClient.SqlDataReader, fila As Func(Of DataRow, String)) As String()
+        Dim t As New DataTable
+        Using dr
             t.Load(dr)
         End Using
-        Assert.Equal({"CHE CHEQUE USD 150,75", "EFE EFECTIVO GS 1234567,5"}, t.Rows.Cast(Of DataRow).Select(Function(r) $"{r("NUMFORCOBRO")} {r("FORCOBRO")} {r("MONEDA")} {CDec(r("IMPORTE")):0.##}").OrderBy(Function(s) s).ToArray())
+        Return t.Rows.Cast(Of DataRow).Select(fila).OrderBy(Function(s) s).ToArray()
+    End Function
+
+    <Theory, InlineData(1), InlineData(2)>
+    Public Sub FormasCobroDelCierre(p As Integer)
+        Dim c = Parte(p), caja = 105 + 10 * p
+        Assert.True(c.RealizarCierre(caja, 100 + p, 1, 100 + p, "10/12/2025", Saldos(p), 101))
+        Assert.Equal({"CHE CHEQUE USD 150,75", "EFE EFECTIVO GS 1234567,5"}, Filas(c.DsRecorrerFormasCobroCierre(caja, 100 + p, "10/12/2025"),
+                     Function(r) $"{r("NUMFORCOBRO")} {r("FORCOBRO")} {r("MONEDA")} {CDec(r("IMPORTE")):0.##}"))
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
     Public Sub Cotizaciones(p As Integer)
-        Dim t As New DataTable
-        Using dr As SqlClient.SqlDataReader = Parte(p).RecorrerCotizacion(100 + p)
-            t.Load(dr)
-        End Using
-        Assert.Equal({"Dólares 7400 7450 05/12/2025", "Guaraníes 1 1 05/12/2025"}, t.Rows.Cast(Of DataRow).Select(Function(r) $"{r("DESMONEDA")} {CDec(r("FACTORCOBRO")):0.##} {CDec(r("FACTORVENTA")):0.##} {r("FECHA")}").OrderBy(Function(s) s).ToArray())
+        Assert.Equal({"Dólares 7400 7450 05/12/2025", "Guaraníes 1 1 05/12/2025"}, Filas(Parte(p).RecorrerCotizacion(100 + p),
+                     Function(r) $"{r("DESMONEDA")} {CDec(r("FACTORCOBRO")):0.##} {CDec(r("FACTORVENTA")):0.##} {r("FECHA")}"))
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
