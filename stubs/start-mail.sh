@@ -3,7 +3,7 @@
 # network and mount namespace, never on the machine itself: makes a certificate for localhost/127.0.0.1,
 # trusts it in this namespace only (system bundle and Mono's store, bind-mounted copies), points
 # /etc/resolv.conf at dnsmasq serving a small zone, and starts the SMTP stand-in (stubs/Smtp) on
-# ports 25 and 2525, user erp@erp.test, password clave, writing mail to /tmp/erp-mail/mail.
+# port 2525, user erp@erp.test, password clave, writing mail to /tmp/erp-mail/mail.
 # Usage: start-mail.sh start|stop
 set -euo pipefail
 [ -n "${ERP_IN_NS:-}" ] || { echo "start-mail.sh runs only inside test.sh's namespace"; exit 1; }
@@ -33,6 +33,6 @@ CONF
 dnsmasq -C dns.conf
 # Mono's System.Net.Mail speaks only TLS 1.0 on STARTTLS: let the stand-in's OpenSSL accept it.
 printf 'openssl_conf=a\n[a]\nssl_conf=b\n[b]\nsystem_default=c\n[c]\nMinProtocol=TLSv1\nCipherString=DEFAULT@SECLEVEL=0\n' > ssl.cnf
-OPENSSL_CONF=$run/ssl.cnf dotnet "$smtp" $run/mail erp@erp.test clave cert.pem key.pem 25 2525 >smtp.log 2>&1 & echo $! > smtp.pid
+OPENSSL_CONF=$run/ssl.cnf dotnet "$smtp" $run/mail erp@erp.test clave cert.pem key.pem 2525 >smtp.log 2>&1 & echo $! > smtp.pid
 for i in $(seq 100); do (echo >/dev/tcp/127.0.0.1/2525) 2>/dev/null && exit 0; sleep 0.1; done
 echo "SMTP stand-in did not start"; cat smtp.log; exit 1

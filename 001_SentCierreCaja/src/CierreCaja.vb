@@ -336,7 +336,7 @@ Public Class CierreCaja
         End Try
     End Function
     ''' <summary>
-    ''' True when any closing references the opening code.
+    ''' True when a closing of the register references the opening code.
     ''' </summary>
     Public Function VerificarCierreAPERTURA(numCaja As Long, codEmpresa As Long, fechaCierre As String, forma As String, numApertura As Integer) As Boolean
         Dim dr As SqlDataReader
@@ -344,7 +344,7 @@ Public Class CierreCaja
         sql = ""
         sql = "SELECT C.NUMCIERRE " &
               "FROM CAJACIERRE C " &
-              "WHERE C.CODAPERTURA = " & numApertura & " "
+              "WHERE C.CODAPERTURA = " & numApertura & " AND C.NUMCAJA = " & numCaja & " "
         Try
             cnn = New SqlConnection
             cnn = ser.Abrir

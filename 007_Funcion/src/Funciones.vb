@@ -137,7 +137,7 @@ Partial Public Class Funcion
         nuevaFila("Codigo") = "0"
         dts.Rows.Add(nuevaFila)
         dts.DefaultView.Sort = "Codigo"
-        dts = dts.DefaultView.Table.Copy()
+        dts = dts.DefaultView.ToTable()
         ds.Tables.Add(dts.Copy)
         ser.Cerrar(cnn)
         Return ds
@@ -158,7 +158,7 @@ Partial Public Class Funcion
         nuevaFila("Codigo") = "0"
         dts.Rows.Add(nuevaFila)
         dts.DefaultView.Sort = "Codigo"
-        dts = dts.DefaultView.Table.Copy()
+        dts = dts.DefaultView.ToTable()
         ds.Tables.Add(dts.Copy)
         ser.Cerrar(cnn)
         Return ds
@@ -179,7 +179,7 @@ Partial Public Class Funcion
         nuevaFila("Codigo") = "0"
         dts.Rows.Add(nuevaFila)
         dts.DefaultView.Sort = "Codigo"
-        dts = dts.DefaultView.Table.Copy()
+        dts = dts.DefaultView.ToTable()
         ds.Tables.Add(dts.Copy)
         ser.Cerrar(cnn)
         Return ds

@@ -30,8 +30,8 @@ public class EmailerTests
 
     static bool Espera(Func<bool> listo) { for (int i = 0; i < 150 && !listo(); i++) Thread.Sleep(100); return listo(); }
 
-    // The delivered mail with this subject, checked for From, To, Cc, envelope recipients (BCC), port, TLS and the two attachments.
-    static MimeMessage Entregado(string asunto, string para, string cc, string bcc, bool tls = true, int puerto = 2525)
+    // The delivered mail with this subject, checked for From, To, Cc, envelope recipients (BCC), port 2525, TLS and the two attachments.
+    static MimeMessage Entregado(string asunto, string para, string cc, string bcc, bool tls = true)
     {
         MimeMessage m = null;
         Assert.True(Espera(() => (m = Directory.GetFiles(Buzon, "*.eml").Select(f => MimeMessage.Load(f)).FirstOrDefault(x => x.Subject == asunto)) != null), asunto + " no llegó");
@@ -41,7 +41,7 @@ public class EmailerTests
         Assert.Equal(cc, dirs(m.Cc));
         Assert.Empty(m.Bcc);
         Assert.Equal(string.Join(", ", para, cc, bcc), m.Headers["X-Envelope-To"]);
-        Assert.Equal(puerto + (tls ? " yes" : " no"), m.Headers["X-Port"] + " " + m.Headers["X-Tls"]);
+        Assert.Equal((tls ? "2525 yes" : "2525 no"), m.Headers["X-Port"] + " " + m.Headers["X-Tls"]);
         Assert.Contains("Hola", m.HtmlBody);
         Assert.Equal(new[] { "factura.pdf", "detalle.txt" }, m.Attachments.Select(a => ((MimePart)a).FileName));
         return m;
@@ -75,12 +75,14 @@ public class EmailerTests
     {
         var log = new Log();
         var adjuntos = Adjuntos("j12");
-        await Nuevo("J12 acuse", adjuntos).EnviarAsync(Config, log, 10, true, true);
+        // Two mails queued back to back: each arrives once.
+        await Task.WhenAll(Nuevo("J12 acuse", adjuntos).EnviarAsync(Config, log, 10, true, true), Nuevo("J12", Adjuntos("j12b")).EnviarAsync(Config, log, 10, false));
         Assert.Equal(Usuario, Entregado("J12 acuse", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);
-        Assert.True(Espera(() => !adjuntos.Any(File.Exists)));
-        await Nuevo("J12", Adjuntos("j12b")).EnviarAsync(Config, log, 10, false);
         Assert.Null(Entregado("J12", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);
-        Assert.True(Espera(() => log.Texto.Split(new[] { "--Desconectado Correctamente" }, StringSplitOptions.None).Length == 3), log.Texto);
+        Assert.True(Espera(() => !adjuntos.Any(File.Exists)));
+        Thread.Sleep(1000);
+        Assert.Equal(new[] { 1, 1 }, new[] { "J12 acuse", "J12" }.Select(a => Directory.GetFiles(Buzon, "*.eml").Count(f => MimeMessage.Load(f).Subject == a)));
+        Assert.Equal(3, log.Texto.Split(new[] { "--Desconectado Correctamente" }, StringSplitOptions.None).Length);
         Assert.Contains("--Correo Enviado", log.Texto);
         Assert.DoesNotContain("Falle", log.Texto);
     }
@@ -89,8 +91,8 @@ public class EmailerTests
     public async Task Job13_MailKitEmailSender()
     {
         var envio = new EmailerMailKit.EmailSender(new System.Net.Mail.SmtpClient("localhost", 2525) { Credentials = new NetworkCredential(Usuario, Clave) }, Usuario);
-        envio.SendEmail("ana@erp.test", "J13 puerto 25", "<p>Hola</p>", Cc, Bcc, Adjuntos("j13"));
-        Entregado("J13 puerto 25", "ana@erp.test", Cc, Bcc, puerto: 25);
+        envio.SendEmail("ana@erp.test", "J13 puerto", "<p>Hola</p>", Cc, Bcc, Adjuntos("j13"));
+        Entregado("J13 puerto", "ana@erp.test", Cc, Bcc);
         var log = new Log();
         await envio.SendEmailAsync(Para, "J13", "<p>Hola</p>", CcL, BccL, Adjuntos("j13b"), log, 10);
         Assert.Null(Entregado("J13", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);

@@ -129,6 +129,8 @@ Public Class CierreCajaTests
             Assert.Equal({True, False}, {c.VerificarCierre(caja, 102, "11/12/2025", "="), c.VerificarCierre(caja, 102, "12/12/2025", "=")})
         End If
         Assert.Equal({True, False}, {c.VerificarCierreAPERTURA(caja, 100 + p, "", "", ap), c.VerificarCierreAPERTURA(caja, 100 + p, "", "", 999999)})
+        ' 001: the opening of the same code on another register is still open.
+        If p = 1 Then Assert.False(c.VerificarCierreAPERTURA(190 + caja, 101, "", "", ap))
     End Sub
 
     ' The reader's rows, each as fila writes it, in order; the reader is closed.

@@ -139,7 +139,7 @@ Public Class FuncionTests
         Assert.Equal({8D, 26D, 1D, 0D}, {sueldo("HORASLABORALES"), sueldo("DIASLABORALES"), sueldo("SUELDO"), sueldo("IPS")}.Select(Function(o) CDec(o)))
         For Each ds In {f.TarjetaDE(), f.TipoPagoDE(), f.Procesadora()}
             Dim t = ds.Tables(0)
-            Assert.Equal("NO ASIGNADO", t.Select("Codigo = 0")(0)("Nombre"))
+            Assert.Equal("NO ASIGNADO", t.Rows(0)("Nombre"))
             Assert.EndsWith(" 790", CStr(t.Select("Codigo = 791")(0)("Nombre")))
         Next
     End Sub

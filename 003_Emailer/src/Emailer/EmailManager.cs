@@ -16,6 +16,7 @@ namespace Emailer
 
             if (isRunning == false)
             {
+                isRunning = true;
                 Task t = new Task(correr_tarea);
                 t.Start();
             }

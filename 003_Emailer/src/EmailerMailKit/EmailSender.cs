@@ -76,7 +76,7 @@ namespace EmailerMailKit
                 client.ServerCertificateValidationCallback = (s, c, h, e) => e == System.Net.Security.SslPolicyErrors.None;
                 client.AuthenticationMechanisms.Remove("XOAUTH2");
                 client.Timeout = 10000;
-                client.Connect(this._smtpClient.Host, 0, MailKit.Security.SecureSocketOptions.Auto);
+                client.Connect(this._smtpClient.Host, this._smtpClient.Port, MailKit.Security.SecureSocketOptions.Auto);
 
                 client.Authenticate(_smtpClient.Credentials.GetCredential(_smtpClient.Host, _smtpClient.Port, null).UserName,
                     _smtpClient.Credentials.GetCredential(_smtpClient.Host, _smtpClient.Port, null).Password);
