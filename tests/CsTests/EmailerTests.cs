@@ -17,7 +17,8 @@ public class EmailerTests
     static readonly ConfiguracionCorreo Config = new ConfiguracionCorreo
     { host = "localhost", puerto = 2525, CredencialMail = Usuario, CredencialPassword = Clave, CorreoDeEnvio = Usuario };
 
-    class Log : ILog { public string Texto = ""; public void Register(string data, int tipo) { lock (this) Texto += data; } }
+    class Log : ILog { public string Texto = ""; public virtual void Register(string data, int tipo) { lock (this) Texto += data; } }
+    class LogLento : Log { public override void Register(string data, int tipo) { base.Register(data, tipo); if (data == "Para = " + Para + "  \n" && Texto == data) Thread.Sleep(2000); } }
 
     static string[] Adjuntos(string prueba)
     {
@@ -73,10 +74,18 @@ public class EmailerTests
     [Fact]
     public async Task Job12_EnviarAsync()
     {
-        var log = new Log();
+        var log = new LogLento();
         var adjuntos = Adjuntos("j12");
-        // Two mails queued back to back: each arrives once.
-        await Task.WhenAll(Nuevo("J12 acuse", adjuntos).EnviarAsync(Config, log, 10, true, true), Nuevo("J12", Adjuntos("j12b")).EnviarAsync(Config, log, 10, false));
+        // Two mails queued back to back arrive once each. The sending task starts late, as on a busy machine:
+        // it runs on the pair's concurrent scheduler, which waits for the pending exclusive task. A second
+        // sending task would start while the slow log holds the first mail.
+        var par = new ConcurrentExclusiveSchedulerPair(TaskScheduler.Default, 2);
+        await Task.Factory.StartNew(() =>
+        {
+            Task.Factory.StartNew(() => { }, CancellationToken.None, TaskCreationOptions.None, par.ExclusiveScheduler);
+            Nuevo("J12 acuse", adjuntos).EnviarAsync(Config, log, 10, true, true);
+            Nuevo("J12", Adjuntos("j12b")).EnviarAsync(Config, log, 10, false);
+        }, CancellationToken.None, TaskCreationOptions.None, par.ConcurrentScheduler);
         Assert.Equal(Usuario, Entregado("J12 acuse", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);
         Assert.Null(Entregado("J12", Para, Cc, Bcc).Headers["Disposition-Notification-To"]);
         Assert.True(Espera(() => !adjuntos.Any(File.Exists)));
