@@ -1,6 +1,8 @@
 // The tests' own SQL (master data and checks) through plain SqlClient, on the connection setting "BD".
+using System;
 using System.Data;
 using System.Data.SqlClient;
+using System.Linq;
 
 static class Db
 {
@@ -22,4 +24,8 @@ static class Db
     public static object Scalar(string sql, params object[] values) => Table(sql, values).Rows[0][0];
 
     public static void Exec(string sql, params object[] values) => Table(sql, values);
+
+    // Audit rows of a form and company as "document description alta modificacion baja", in order of writing.
+    public static string[] Auditoria(string form, long emp) => Table("SELECT DOCUMENTO, DESCRIPCION, ALTA, MODIFICACION, BAJA FROM AUDITORIA WHERE FORMULARIO = @p0 AND CODEMPRESA = @p1 ORDER BY FECGRA", form, emp)
+        .Rows.Cast<DataRow>().Select(r => string.Join(" ", r.ItemArray.Select(Convert.ToString))).ToArray();
 }

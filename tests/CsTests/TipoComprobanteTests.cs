@@ -37,7 +37,6 @@ public class TipoComprobanteTests
         Assert.True(tc.Eliminar(cods[0], "FC501", "Factura contado", Usr, Emp));
         Assert.Equal(new object[] { (decimal)cods[1] }, tc.DsRecorrerCodigo(Emp).Rows.Cast<DataRow>().Select(r => r[0]).ToArray());
         Assert.Equal(new[] { "FC501 Factura contado 1 0 0", "NC501 Nota de crédito 1 0 0", "NC501 Nota de crédito venta 0 1 0", "FC501 Factura contado 0 0 1" },
-            Db.Table("SELECT DOCUMENTO, DESCRIPCION, ALTA, MODIFICACION, BAJA FROM AUDITORIA WHERE FORMULARIO = 'Tipo de Comprobante' AND CODEMPRESA = @p0 ORDER BY FECGRA", Emp)
-                .Rows.Cast<DataRow>().Select(r => string.Join(" ", r.ItemArray.Select(Convert.ToString))).ToArray());
+            Db.Auditoria("Tipo de Comprobante", Emp));
     }
 }

@@ -12,10 +12,6 @@ public class TipoEgresoTests
 
     static long[] Codigos(DataSet ds) => ds.Tables[0].Rows.Cast<DataRow>().Select(r => Convert.ToInt64(r[0])).ToArray();
 
-    // Audit rows of a form as "document description alta modificacion baja", in order of writing.
-    static string[] Auditoria(string form) => Db.Table("SELECT DOCUMENTO, DESCRIPCION, ALTA, MODIFICACION, BAJA FROM AUDITORIA WHERE FORMULARIO = @p0 AND CODEMPRESA = @p1 ORDER BY FECGRA", form, Emp)
-        .Rows.Cast<DataRow>().Select(r => string.Join(" ", r.ItemArray.Select(Convert.ToString))).ToArray();
-
     [Fact]
     public void ConceptosDeEgreso()
     {
@@ -33,7 +29,7 @@ public class TipoEgresoTests
         Assert.Equal(new object[] { "E401A", "Combustible y lubricantes", 401m, "5.1.1", "Gastos de caja", "1" }, te.DsRecorrerDescripcion(cods[0], Emp).Tables[0].Rows[0].ItemArray);
         Assert.True(te.Eliminar(cods[1], Usr, Emp));
         Assert.Equal(new[] { cods[0] }, Codigos(te.DsRecorrerCodigo(Emp)));
-        Assert.Equal(new[] { "E401A Combustible 1 0 0", "E401B Viáticos 1 0 0", "E401A Combustible y lubricantes 0 1 0", "E401B Viáticos 0 0 1" }, Auditoria("Caja-Conceptos"));
+        Assert.Equal(new[] { "E401A Combustible 1 0 0", "E401B Viáticos 1 0 0", "E401A Combustible y lubricantes 0 1 0", "E401B Viáticos 0 0 1" }, Db.Auditoria("Caja-Conceptos", Emp));
     }
 
     [Fact]
@@ -48,6 +44,6 @@ public class TipoEgresoTests
         Assert.Equal(new object[] { (decimal)cods[0], "P401A", "Centro (nuevo)", "", "0981 111 222" }, te.DsRecorrerDescripcionPuntoCobranza(cods[0], Emp).Tables[0].Rows[0].ItemArray);
         Assert.True(te.EliminarPuntoCobranza(cods[1], Usr, Emp));
         Assert.Equal(new[] { cods[0] }, Codigos(te.DsRecorrerCodigoPuntoCobranza(Emp)));
-        Assert.Equal(new[] { "P401A Centro 1 0 0", "P401B San Lorenzo 1 0 0", "P401A Centro (nuevo) 0 1 0", "P401B San Lorenzo 0 0 1" }, Auditoria("PuntoCobranza"));
+        Assert.Equal(new[] { "P401A Centro 1 0 0", "P401B San Lorenzo 1 0 0", "P401A Centro (nuevo) 0 1 0", "P401B San Lorenzo 0 0 1" }, Db.Auditoria("PuntoCobranza", Emp));
     }
 }

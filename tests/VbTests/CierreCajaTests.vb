@@ -135,11 +135,7 @@ Public Class CierreCajaTests
 
     ' The reader's rows, each as fila writes it, in order; the reader is closed.
     Private Shared Function Filas(dr As SqlClient.SqlDataReader, fila As Func(Of DataRow, String)) As String()
-        Dim t As New DataTable
-        Using dr
-            t.Load(dr)
-        End Using
-        Return t.Rows.Cast(Of DataRow).Select(fila).OrderBy(Function(s) s).ToArray()
+        Return Leer(dr).Rows.Cast(Of DataRow).Select(fila).OrderBy(Function(s) s).ToArray()
     End Function
 
     <Theory, InlineData(1), InlineData(2)>

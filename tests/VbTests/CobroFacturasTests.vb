@@ -1,5 +1,4 @@
 ' Jobs 19-22 (006_SentCobroFacturas) against the SQL Server stand-in, company 601; amounts typed as in es-PY.
-Imports System.Windows.Forms
 Imports SentCobroFacturas
 
 ' Run alone, after the parallel classes: a failing payment shows a dialog, other classes answer theirs, and Insertar
@@ -64,13 +63,6 @@ Public Class CobroFacturasTests
         Return If(ok, CLng(Db.Scalar("SELECT MAX(CODINGRESO) FROM CAJAINGRESOS WHERE CODEMPRESA = @p0", Emp)), 0)
     End Function
 
-    Shared Function Leer(dr As SqlClient.SqlDataReader) As DataTable
-        Dim t As New DataTable
-        t.Load(dr)
-        dr.Close()
-        Return t
-    End Function
-
     Shared Function Fila(t As DataTable, Optional i As Integer = 0) As Object()
         Return t.Rows(i).ItemArray
     End Function
@@ -100,13 +92,7 @@ Public Class CobroFacturasTests
         Dim cuenta = Function() Db.Scalar("SELECT (SELECT COUNT(*) FROM CAJAFACTURASCOBRADAS WHERE CODVENTA IN (601, 602)) + (SELECT COUNT(*) FROM CAJAFORMACOBRO WHERE CODFORCOBRO IN (601, 602, 603, 604))")
         Dim antes = cuenta()
         ' The failure shows its message; close it from its own message loop.
-        Dim cerrar As EventHandler = Sub() Application.OpenForms.Cast(Of Form).ToList.ForEach(Sub(f) f.Close())
-        AddHandler Application.Idle, cerrar
-        Try
-            Assert.Equal(0L, Cobrar(9))
-        Finally
-            RemoveHandler Application.Idle, cerrar
-        End Try
+        SinDialogos(Sub() Assert.Equal(0L, Cobrar(9)))
         Assert.Equal(antes, cuenta())
     End Sub
 

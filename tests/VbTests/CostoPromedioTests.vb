@@ -2,7 +2,6 @@
 ' on company 710's rows: product 711 (A) bought, sold, adjusted, returned, transferred and used by a production order
 ' that makes product 712 (B), which is then transferred and derived, over two branches 711 and 712.
 Imports System.Globalization
-Imports System.Windows.Forms
 
 Public Class CostoPromedioTests
     Implements IClassFixture(Of CostoPromedioTests.Datos)
@@ -60,18 +59,6 @@ Public Class CostoPromedioTests
     Private Shared Function Costos() As String
         Return Filas("SELECT CODPRODUCTO, CONVERT(VARCHAR(10), FECHA, 103), COSTOPROMEDIO FROM COSTOPROMEDIO WHERE CODEMPRESA = 710 ORDER BY CODPRODUCTO, FECHA")
     End Function
-
-    ''' <summary>Runs a closing this thread's message boxes: a job that fails shows its error in one and returns False.</summary>
-    Private Shared Sub SinDialogos(a As Action)
-        Dim hilo = Threading.Thread.CurrentThread
-        Dim cerrar As EventHandler = Sub() If Threading.Thread.CurrentThread Is hilo Then Application.OpenForms.Cast(Of Form).Where(Function(x) Not x.InvokeRequired).ToList.ForEach(Sub(x) x.Close())
-        AddHandler Application.Idle, cerrar
-        Try
-            a()
-        Finally
-            RemoveHandler Application.Idle, cerrar
-        End Try
-    End Sub
 
     <Fact>
     Public Sub Job33_RecalculoCostoPromedio()

@@ -1,5 +1,7 @@
-' The tests' own SQL (master data and checks) through plain SqlClient, on the connection setting "BD".
+' The tests' own SQL (master data and checks) through plain SqlClient, on the connection setting "BD";
+' a reader's rows; message boxes closed.
 Imports System.Data.SqlClient
+Imports System.Windows.Forms
 
 Public Module Db
     ''' <summary>Rows of sql, whose values are passed as @p0, @p1, ...</summary>
@@ -31,5 +33,26 @@ Public Module Db
         Dim n = columnas.Split(","c).Length
         Dim filas = Enumerable.Range(0, v.Length \ n).Select(Function(r) "(" & String.Join(",", Enumerable.Range(r * n, n).Select(Function(i) "@p" & i)) & ")")
         Exec("INSERT INTO " & tabla & " (" & columnas & ") VALUES " & String.Join(",", filas), v)
+    End Sub
+
+    ''' <summary>The reader's rows; the reader is closed.</summary>
+    Public Function Leer(dr As SqlDataReader) As DataTable
+        Dim t As New DataTable
+        Using dr
+            t.Load(dr)
+        End Using
+        Return t
+    End Function
+
+    ''' <summary>Runs a closing this thread's message boxes: a job that fails shows its error in one and returns False.</summary>
+    Public Sub SinDialogos(a As Action)
+        Dim hilo = Threading.Thread.CurrentThread
+        Dim cerrar As EventHandler = Sub() If Threading.Thread.CurrentThread Is hilo Then Application.OpenForms.Cast(Of Form).Where(Function(x) Not x.InvokeRequired).ToList.ForEach(Sub(x) x.Close())
+        AddHandler Application.Idle, cerrar
+        Try
+            a()
+        Finally
+            RemoveHandler Application.Idle, cerrar
+        End Try
     End Sub
 End Module

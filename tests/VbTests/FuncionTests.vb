@@ -39,12 +39,7 @@ Public Class FuncionTests
 
     ''' <summary>The values of column c, trimmed, in the order they came.</summary>
     Private Shared Function Col(r As SqlDataReader, c As String) As String()
-        Dim l As New List(Of String)
-        While r.Read()
-            l.Add(CStr(r(c)).Trim)
-        End While
-        r.Close()
-        Return l.ToArray
+        Return Col(Leer(r), c)
     End Function
 
     Private Shared Function Col(t As DataTable, c As String) As String()
