@@ -1,8 +1,8 @@
 Imports System.Data.SqlClient
 
 ''' <summary>
-''' These fields are shared by all methods. The reader-returning methods leave cnn open for the
-''' reader they hand back.
+''' These fields are shared by all methods. The reader-returning methods open cnn for the reader
+''' they hand back; closing the reader closes it.
 ''' </summary>
 Public Class CierreCaja
     Dim ser As New BD.ABD
@@ -154,7 +154,7 @@ Public Class CierreCaja
             MsgBox(ex.Message)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -283,7 +283,7 @@ Public Class CierreCaja
             MsgBox(ex.Message)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
     End Function
     ''' <summary>
@@ -367,7 +367,7 @@ Public Class CierreCaja
     End Function
     ''' <summary>
     ''' Gives each currency's most recent rate; currencies with no rate row are left out by the
-    ''' join. The reader keeps cnn open, so the caller must close it. Returns Nothing on error.
+    ''' join. Closing the reader closes its connection. Returns Nothing on error.
     ''' </summary>
     Public Function RecorrerCotizacion(codigo_empresa As Integer) As SqlDataReader
         Dim dr As SqlDataReader
@@ -385,12 +385,12 @@ Public Class CierreCaja
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Catch ex As Exception
             MsgBox(ex.ToString)
-
+            ser.Cerrar(cnn)
         Finally
 
         End Try
@@ -451,7 +451,7 @@ Public Class CierreCaja
             MsgBox(ex.Message)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -571,8 +571,8 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
         Return 0
     End Function
     ''' <summary>
-    ''' One row per payment method and currency of the closing on that exact date. The reader keeps
-    ''' cnn open until the caller closes it. Returns Nothing on error.
+    ''' One row per payment method and currency of the closing on that exact date. Closing the reader
+    ''' closes its connection. Returns Nothing on error.
     ''' </summary>
     Public Function DsRecorrerFormasCobroCierre(numcaja As Long, codigo_empresa As Long, Fecha_cierre As String) As SqlDataReader
         Dim dr As SqlDataReader
@@ -588,12 +588,12 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.Parameters.AddWithValue("@FECCIERRE", Fecha_cierre)
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Catch ex As Exception
             MsgBox(ex.ToString)
-
+            ser.Cerrar(cnn)
         Finally
 
         End Try

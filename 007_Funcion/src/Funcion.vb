@@ -184,7 +184,7 @@ Partial Public Class Funcion
     Public Function MaximoMas1(ByVal nombre_campo As String, ByVal nombre_tabla As String, ByVal numcnn As SqlConnection) As Long
         Dim aux As Long = 1
         ser = New ABD
-        cnn = ser.Abrir()
+        ser.Abrir(numcnn)
         sql = ""
         sql = "SELECT MAX(" & nombre_campo & ") AS maximo FROM " & nombre_tabla & ""
         Try

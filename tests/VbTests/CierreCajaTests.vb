@@ -101,6 +101,8 @@ Public Class CierreCajaTests
         Assert.Equal({New Object() {101D, 101D + 10 * p, 1D, 1D, 500000D, 1234567.5D}, New Object() {102D, 102D + 10 * p, 7300.25D, 7350D, 0D, 150.75D}}, CajaSaldo(t.Rows(0)("NUMCIERRE")))
         Dim au = Auditoria("Cierre de Caja", " Cierre Nro.: " & CStr(t.Rows(0)("NUMCIERRE")), p)
         Assert.Equal({"Casa Central", "Dólares", "7300.25", "150.75", "2"}, {au("SUCURSAL"), au("MONEDA"), au("COTIZACION1"), au("IMPORTE"), au("CANTIDAD")})
+        ' 001: each closing gives its connection back.
+        If p = 1 Then Assert.Equal(0, Fugas(Sub() c.RealizarCierre(caja, 101, 1, 101, "12/12/2025", Saldos(p), 101)))
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
@@ -115,6 +117,7 @@ Public Class CierreCajaTests
                      {au("MONEDA"), au("DESCRIPCION")})
         Assert.True(If(p = 1, c.AperturaCerrada(ap, caja), c.AperturaCerrada(ap)))
         Assert.Equal(0, c.GetCajasAbiertas(caja).Rows.Count)
+        If p = 1 Then Assert.Equal(0, Fugas(Sub() c.RealizarCierreAPERTURA(caja, 101, 1, 101, "12/12/2025", Saldos(p), 101, ap)))
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
@@ -144,12 +147,15 @@ Public Class CierreCajaTests
         Assert.True(c.RealizarCierre(caja, 100 + p, 1, 100 + p, "10/12/2025", Saldos(p), 101))
         Assert.Equal({"CHE CHEQUE USD 150,75", "EFE EFECTIVO GS 1234567,5"}, Filas(c.DsRecorrerFormasCobroCierre(caja, 100 + p, "10/12/2025"),
                      Function(r) $"{r("NUMFORCOBRO")} {r("FORCOBRO")} {r("MONEDA")} {CDec(r("IMPORTE")):0.##}"))
+        ' 001: closing the reader gives its connection back.
+        If p = 1 Then Assert.Equal(0, Fugas(Sub() Leer(c.DsRecorrerFormasCobroCierre(caja, 101, "10/12/2025"))))
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
     Public Sub Cotizaciones(p As Integer)
         Assert.Equal({"Dólares 7400 7450 05/12/2025", "Guaraníes 1 1 05/12/2025"}, Filas(Parte(p).RecorrerCotizacion(100 + p),
                      Function(r) $"{r("DESMONEDA")} {CDec(r("FACTORCOBRO")):0.##} {CDec(r("FACTORVENTA")):0.##} {r("FECHA")}"))
+        If p = 1 Then Assert.Equal(0, Fugas(Sub() Leer(Parte(p).RecorrerCotizacion(101))))
     End Sub
 
     <Theory, InlineData(1), InlineData(2)>
@@ -161,6 +167,7 @@ Public Class CierreCajaTests
         Assert.Equal({0, 0}, {Cierre(caja, p).Rows.Count, CajaSaldo(n).Length})
         Dim au = Table("SELECT SUCURSAL, FECHADESDE, BAJA FROM AUDITORIA WHERE DESCRIPCION = 'Eliminacion de cierre de Caja' AND CODEMPRESA = @p0", 100 + p)
         Assert.Equal({"Casa Central", "12/12/2025", "1"}, {au.Rows(0)(0), au.Rows(0)(1), CStr(au.Rows(0)(2))})
+        If p = 1 Then Assert.Equal(0, Fugas(Sub() c.EliminarCierre(caja, "12/12/2025", 101, 1, 101)))
     End Sub
 
     <Fact>

@@ -1,5 +1,5 @@
 ' The tests' own SQL (master data and checks) through plain SqlClient, on the connection setting "BD";
-' a reader's rows; message boxes closed.
+' a reader's rows; message boxes closed; connections left open.
 Imports System.Data.SqlClient
 Imports System.Windows.Forms
 
@@ -55,4 +55,20 @@ Public Module Db
             RemoveHandler Application.Idle, cerrar
         End Try
     End Sub
+
+    ''' <summary>Open client connections of this machine to the database server (pooled ones included).</summary>
+    Public Function Conexiones() As Integer
+        Dim puerto = New SqlConnectionStringBuilder(Configuration.ConfigurationManager.ConnectionStrings("BD").ConnectionString).DataSource.Split(","c)(1)
+        Dim servidor = ":" & CInt(puerto).ToString("X4") & " 01 "  ' remote address, then state 01 (established)
+        Return IO.File.ReadAllLines("/proc/net/tcp").Count(Function(l) l.Contains(servidor))
+    End Function
+
+    ''' <summary>Connections a leaves open when it runs three times more: 0 when each one it opens goes back to the pool.</summary>
+    Public Function Fugas(a As Action) As Integer
+        SqlConnection.ClearAllPools()  ' idle pooled connections would hide a leak
+        a()
+        Dim antes = Conexiones()
+        a() : a() : a()
+        Return Conexiones() - antes
+    End Function
 End Module
