@@ -36,16 +36,16 @@ namespace SentTipoEgreso
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarTipoEgreso");
 			cmd.Connection = cnn;
 			cmd.Transaction = myTrans;
-			CodTipoEgreso = sentFuncion.Maximo("CODTIPOEGRESO", "TIPOEGRESO") + 1;
-			if (CodTipoEgreso == 0)
-				CodTipoEgreso = 1;
-			if (Conversion.Val(codPlanCuenta) == 0)
-				codPlanCuenta = "NULL";
-			if (Conversions.ToDouble(prioridad) == 1)
-				if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad"))
-					sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Conversions.ToString(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0);
 			 try
 			{
+				CodTipoEgreso = sentFuncion.Maximo("CODTIPOEGRESO", "TIPOEGRESO") + 1;
+				if (CodTipoEgreso == 0)
+					CodTipoEgreso = 1;
+				if (Conversion.Val(codPlanCuenta) == 0)
+					codPlanCuenta = "NULL";
+				if (Conversions.ToDouble(prioridad) == 1)
+					if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad"))
+						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Conversions.ToString(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0);
 				sql = "";
 				sql = " INSERT INTO TIPOEGRESO (CODTIPOEGRESO, NUMTIPOEGRESO, DESTIPOEGRESO, CODPLANCUENTA, PRIORIDAD, \r\n                         CODUSUARIO, CODEMPRESA, FECGRA) \r\n VALUES (" + Conversions.ToString(CodTipoEgreso) + ", @NumTipoEgreso, @DesTipoEgreso, \r\n         @CodPlanCuenta, @Prioridad, " + Conversions.ToString(CodigoUsuario) + ", " + Conversions.ToString(CodigoEmpresa) + ", GETDATE())";
 				cmd.CommandText = sql;
@@ -130,20 +130,21 @@ namespace SentTipoEgreso
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarTipoEgreso");
 			cmd.Connection = cnn;
 			cmd.Transaction = myTrans;
-			if (Conversion.Val(codPlanCuenta) == 0)
-				codPlanCuenta = "NULL";
-			if (Conversions.ToDouble(prioridad) == 1)
-				if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad"))
-					sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Conversions.ToString(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0);
 			 try
 			{
+				if (Conversion.Val(codPlanCuenta) == 0)
+					codPlanCuenta = "NULL";
+				if (Conversions.ToDouble(prioridad) == 1)
+					if (sentFuncion.ExistePrioridad("TIPOEGRESO", "CODTIPOEGRESO", Convert.ToInt32(CodigoEmpresa), "codempresa", "prioridad"))
+						sentFuncion.EstablerPrioridad("TIPOEGRESO", Convert.ToInt32(CodigoUsuario), Conversions.ToString(CodigoEmpresa), "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0);
 				sql = "";
-				sql = " UPDATE TIPOEGRESO \r\n SET DESTIPOEGRESO = @DesTipoEgreso, CODPLANCUENTA = @CodPlanCuenta, \r\n PRIORIDAD = @Prioridad, FECGRA = GETDATE () \r\n WHERE NUMTIPOEGRESO = @NumTipoEgreso ";
+				sql = " UPDATE TIPOEGRESO \r\n SET DESTIPOEGRESO = @DesTipoEgreso, CODPLANCUENTA = @CodPlanCuenta, \r\n PRIORIDAD = @Prioridad, FECGRA = GETDATE () \r\n WHERE NUMTIPOEGRESO = @NumTipoEgreso AND CODEMPRESA = @CodEmpresa ";
 				cmd.CommandText = sql;
 				cmd.Parameters.AddWithValue("@DesTipoEgreso", DesTipoEgreso ?? "");
 				cmd.Parameters.AddWithValue("@CodPlanCuenta", codPlanCuenta == "NULL" ? (object)DBNull.Value : codPlanCuenta);
 				cmd.Parameters.AddWithValue("@Prioridad", prioridad ?? "");
 				cmd.Parameters.AddWithValue("@NumTipoEgreso", NumTipoEgreso ?? "");
+				cmd.Parameters.AddWithValue("@CodEmpresa", CodigoEmpresa);
 				cmd.ExecuteNonQuery();
 				cmd.Parameters.Clear();
 				auditoria.InsertarTabla("Caja-Conceptos", NumTipoEgreso, DesTipoEgreso, 0, 1, 0, CodigoUsuario, CodigoEmpresa, cmd);
@@ -179,8 +180,14 @@ namespace SentTipoEgreso
 			sql = " SELECT \r\n CODTIPOEGRESO \r\n FROM TIPOEGRESO \r\n WHERE CODEMPRESA = " + Conversions.ToString(Codigo_De_Empresa) + " \r\n ORDER BY CODTIPOEGRESO ";
 			da = new SqlDataAdapter(sql, cnn);
 			ds = new DataSet();
-			da.Fill(ds);
-			ser.Cerrar(ref cnn);
+			 try
+			{
+				da.Fill(ds);
+			}
+			 finally
+			{
+				ser.Cerrar(ref cnn);
+			}
 			return ds;
 		}
 		public DataSet DsRecorrerDescripcion(long CodigoTipoEgreso, long CODEMPRESA)
@@ -192,8 +199,14 @@ namespace SentTipoEgreso
 			sql = " SELECT \r\n RTRIM(T.NUMTIPOEGRESO) AS NUMTIPOEGRESO, RTRIM(T.DESTIPOEGRESO) AS DESTIPOEGRESO, \r\n ISNULL(T.CODPLANCUENTA, 0) AS CODPLANCUENTA, \r\n ISNULL(RTRIM(CAST((SELECT PLA.NUMPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + Conversions.ToString(CODEMPRESA) + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),\'\')  AS NUMPLANCUENTA, \r\n ISNULL(RTRIM(CAST((SELECT PLA.DESPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + Conversions.ToString(CODEMPRESA) + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),\'\')  AS DESPLANCUENTA, \r\n RTRIM(T.PRIORIDAD) AS PRIORIDAD \r\n FROM TIPOEGRESO T \r\n WHERE  T.CODTIPOEGRESO = " + Conversions.ToString(CodigoTipoEgreso) + " ";
 			da = new SqlDataAdapter(sql, cnn);
 			ds = new DataSet();
-			da.Fill(ds);
-			ser.Cerrar(ref cnn);
+			 try
+			{
+				da.Fill(ds);
+			}
+			 finally
+			{
+				ser.Cerrar(ref cnn);
+			}
 			return ds;
 		}
 		
@@ -207,8 +220,14 @@ namespace SentTipoEgreso
 			sql = " SELECT \r\n CODPUNTOCOBRANZA \r\n FROM PUNTOCOBRANZA \r\n WHERE CODEMPRESA = " + Conversions.ToString(Codigo_De_Empresa) + " \r\n ORDER BY CODPUNTOCOBRANZA ";
 			da = new SqlDataAdapter(sql, cnn);
 			ds = new DataSet();
-			da.Fill(ds);
-			ser.Cerrar(ref cnn);
+			 try
+			{
+				da.Fill(ds);
+			}
+			 finally
+			{
+				ser.Cerrar(ref cnn);
+			}
 			return ds;
 		}
 		
@@ -222,8 +241,14 @@ namespace SentTipoEgreso
 			sql = " SELECT \r\n PC.CODPUNTOCOBRANZA AS CODPUNTOCOBRANZA, \r\n RTRIM(PC.NUMPUNTOCOBRANZA) AS NUMPUNTOCOBRANZA, \r\n RTRIM(PC.DESPUNTOCOBRANZA) AS DESPUNTOCOBRANZA, \r\n RTRIM(ISNULL(PC.DIRECCION,\'\')) AS DIRECCION, \r\n RTRIM(ISNULL(PC.TELEFONO,\'\')) AS TELEFONO \r\n FROM PUNTOCOBRANZA PC \r\n WHERE PC.CODPUNTOCOBRANZA = " + Conversions.ToString(codPuntoCobranza) + " ";
 			da = new SqlDataAdapter(sql, cnn);
 			ds = new DataSet();
-			da.Fill(ds);
-			ser.Cerrar(ref cnn);
+			 try
+			{
+				da.Fill(ds);
+			}
+			 finally
+			{
+				ser.Cerrar(ref cnn);
+			}
 			return ds;
 		}
 		
@@ -236,15 +261,15 @@ namespace SentTipoEgreso
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarPuntoCobranza");
 			cmd.Connection = cnn;
 			cmd.Transaction = myTrans;
-			codPuntoCobranza = sentFuncion.Maximo("CODPUNTOCOBRANZA", "PUNTOCOBRANZA") + 1;
-			if (codPuntoCobranza == 0)
-				codPuntoCobranza = 1;
-			if (Operators.CompareString(direccion, "0", false) == 0)
-				direccion = "";
-			if (Operators.CompareString(telefono, "0", false) == 0)
-				telefono = "";
 			 try
 			{
+				codPuntoCobranza = sentFuncion.Maximo("CODPUNTOCOBRANZA", "PUNTOCOBRANZA") + 1;
+				if (codPuntoCobranza == 0)
+					codPuntoCobranza = 1;
+				if (Operators.CompareString(direccion, "0", false) == 0)
+					direccion = "";
+				if (Operators.CompareString(telefono, "0", false) == 0)
+					telefono = "";
 				sql = "";
 				sql = " INSERT INTO PUNTOCOBRANZA (CODPUNTOCOBRANZA, NUMPUNTOCOBRANZA, DESPUNTOCOBRANZA, \r\n                            DIRECCION, TELEFONO, \r\n                            CODUSUARIO, CODEMPRESA, FECGRA) \r\n VALUES (" + Conversions.ToString(codPuntoCobranza) + ", @NumPuntoCobranza, @DesPuntoCobranza, \r\n         @Direccion, @Telefono, \r\n         " + Conversions.ToString(codigoUsuario) + ", " + Conversions.ToString(codigoEmpresa) + ", GETDATE())";
 				cmd.CommandText = sql;
@@ -294,12 +319,13 @@ namespace SentTipoEgreso
 			 try
 			{
 				sql = "";
-				sql = " UPDATE PUNTOCOBRANZA \r\n SET DESPUNTOCOBRANZA = @DesPuntoCobranza, \r\n DIRECCION = @Direccion, TELEFONO = @Telefono, \r\n CODUSUARIO = " + Conversions.ToString(codigoUsuario) + ", CODEMPRESA = " + Conversions.ToString(codigoEmpresa) + ", FECGRA = GETDATE () \r\n WHERE NUMPUNTOCOBRANZA = @NumPuntoCobranza ";
+				sql = " UPDATE PUNTOCOBRANZA \r\n SET DESPUNTOCOBRANZA = @DesPuntoCobranza, \r\n DIRECCION = @Direccion, TELEFONO = @Telefono, \r\n CODUSUARIO = " + Conversions.ToString(codigoUsuario) + ", CODEMPRESA = " + Conversions.ToString(codigoEmpresa) + ", FECGRA = GETDATE () \r\n WHERE NUMPUNTOCOBRANZA = @NumPuntoCobranza AND CODEMPRESA = @CodEmpresa ";
 				cmd.CommandText = sql;
 				cmd.Parameters.AddWithValue("@DesPuntoCobranza", desPuntoCobranza ?? "");
 				cmd.Parameters.AddWithValue("@Direccion", direccion ?? "");
 				cmd.Parameters.AddWithValue("@Telefono", telefono ?? "");
 				cmd.Parameters.AddWithValue("@NumPuntoCobranza", numPuntoCobranza ?? "");
+				cmd.Parameters.AddWithValue("@CodEmpresa", codigoEmpresa);
 				cmd.ExecuteNonQuery();
 				cmd.Parameters.Clear();
 				auditoria.InsertarTabla("PuntoCobranza", numPuntoCobranza, desPuntoCobranza, 0, 1, 0, codigoUsuario, codigoEmpresa, cmd);

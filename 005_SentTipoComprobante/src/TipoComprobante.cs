@@ -44,19 +44,19 @@ namespace SentTipoComprobante {
             cmd.Connection = sqlc;
             cmd.Transaction = myTrans;
 
-            if (Microsoft.VisualBasic.Conversion.Val(codplancuenta) == 0) codplancuenta = "NULL";
-
-            if (Conversions.ToDouble(compras) == -1) compras = Conversions.ToString(1);
-            if (Conversions.ToDouble(ventas) == -1) ventas = Conversions.ToString(1);
-            if (Conversions.ToDouble(cobros) == -1) cobros = Conversions.ToString(1);
-            if (Conversions.ToDouble(pagos) == -1) pagos = Conversions.ToString(1);
-            if (Conversions.ToDouble(inventario) == -1) inventario = Conversions.ToString(1);
-
-            if (Conversions.ToDouble(NCredito) == -1) NCredito = Conversions.ToString(1);
-            if (Conversions.ToDouble(NDebito) == -1) NDebito = Conversions.ToString(1);
-            if (Conversions.ToDouble(otros) == -1) otros = Conversions.ToString(1);
-
             try {
+                if (Microsoft.VisualBasic.Conversion.Val(codplancuenta) == 0) codplancuenta = "NULL";
+
+                if (Conversions.ToDouble(compras) == -1) compras = Conversions.ToString(1);
+                if (Conversions.ToDouble(ventas) == -1) ventas = Conversions.ToString(1);
+                if (Conversions.ToDouble(cobros) == -1) cobros = Conversions.ToString(1);
+                if (Conversions.ToDouble(pagos) == -1) pagos = Conversions.ToString(1);
+                if (Conversions.ToDouble(inventario) == -1) inventario = Conversions.ToString(1);
+
+                if (Conversions.ToDouble(NCredito) == -1) NCredito = Conversions.ToString(1);
+                if (Conversions.ToDouble(NDebito) == -1) NDebito = Conversions.ToString(1);
+                if (Conversions.ToDouble(otros) == -1) otros = Conversions.ToString(1);
+
                 sql = "";
                 sql = "DECLARE @CODIGO AS NUMERIC(18) " +
                       "SET @CODIGO = (SELECT ISNULL(MAX(CODCOMPROBANTE), 0) + 1 FROM TIPOCOMPROBANTE) " +
@@ -108,19 +108,19 @@ namespace SentTipoComprobante {
             cmd.Connection = sqlc;
             cmd.Transaction = myTrans;
 
-            if (Microsoft.VisualBasic.Conversion.Val(codplancuenta) == 0) codplancuenta = "NULL";
-
-            if (Conversions.ToDouble(compras) == -1) compras = Conversions.ToString(1);
-            if (Conversions.ToDouble(ventas) == -1) ventas = Conversions.ToString(1);
-            if (Conversions.ToDouble(cobros) == -1) cobros = Conversions.ToString(1);
-            if (Conversions.ToDouble(pagos) == -1) pagos = Conversions.ToString(1);
-            if (Conversions.ToDouble(inventario) == -1) inventario = Conversions.ToString(1);
-
-            if (Conversions.ToDouble(NCredito) == -1) NCredito = Conversions.ToString(1);
-            if (Conversions.ToDouble(NDebito) == -1) NDebito = Conversions.ToString(1);
-            if (Conversions.ToDouble(otros) == -1) otros = Conversions.ToString(1);
-
             try {
+                if (Microsoft.VisualBasic.Conversion.Val(codplancuenta) == 0) codplancuenta = "NULL";
+
+                if (Conversions.ToDouble(compras) == -1) compras = Conversions.ToString(1);
+                if (Conversions.ToDouble(ventas) == -1) ventas = Conversions.ToString(1);
+                if (Conversions.ToDouble(cobros) == -1) cobros = Conversions.ToString(1);
+                if (Conversions.ToDouble(pagos) == -1) pagos = Conversions.ToString(1);
+                if (Conversions.ToDouble(inventario) == -1) inventario = Conversions.ToString(1);
+
+                if (Conversions.ToDouble(NCredito) == -1) NCredito = Conversions.ToString(1);
+                if (Conversions.ToDouble(NDebito) == -1) NDebito = Conversions.ToString(1);
+                if (Conversions.ToDouble(otros) == -1) otros = Conversions.ToString(1);
+
                 sql = "";
                 sql = "UPDATE TIPOCOMPROBANTE " +
                       "SET DESCOMPROBANTE = @DESCOMPROBANTE, COMPRAS = @COMPRAS, " +
@@ -202,6 +202,7 @@ namespace SentTipoComprobante {
                 da = new SqlDataAdapter(cmd);
                 da.Fill(dtCodigo);
             } catch (Exception) {
+                throw;
             } finally {
                 ser.Cerrar(ref sqlc);
             }
@@ -226,6 +227,7 @@ namespace SentTipoComprobante {
                 da = new SqlDataAdapter(cmd);
                 da.Fill(dtDescripcion);
             } catch (Exception) {
+                throw;
             } finally {
                 ser.Cerrar(ref sqlc);
             }

@@ -30,6 +30,9 @@ public class TipoEgresoTests
         Assert.True(te.Eliminar(cods[1], Usr, Emp));
         Assert.Equal(new[] { cods[0] }, Codigos(te.DsRecorrerCodigo(Emp)));
         Assert.Equal(new[] { "E401A Combustible 1 0 0", "E401B Viáticos 1 0 0", "E401A Combustible y lubricantes 0 1 0", "E401B Viáticos 0 0 1" }, Db.Auditoria("Caja-Conceptos", Emp));
+        Assert.True(te.Insertar("E401A", "Otra empresa, mismo número", "0", "0", Usr, 402)); // editing E401A leaves company 402's E401A as it was
+        Assert.True(te.Modificar("E401A", "Combustible", "0", "0", Emp, Usr));
+        Assert.Equal("Otra empresa, mismo número", Db.Scalar("SELECT MAX(RTRIM(DESTIPOEGRESO)) FROM TIPOEGRESO WHERE CODEMPRESA = 402 AND NUMTIPOEGRESO = 'E401A'"));
     }
 
     [Fact]
@@ -45,5 +48,8 @@ public class TipoEgresoTests
         Assert.True(te.EliminarPuntoCobranza(cods[1], Usr, Emp));
         Assert.Equal(new[] { cods[0] }, Codigos(te.DsRecorrerCodigoPuntoCobranza(Emp)));
         Assert.Equal(new[] { "P401A Centro 1 0 0", "P401B San Lorenzo 1 0 0", "P401A Centro (nuevo) 0 1 0", "P401B San Lorenzo 0 0 1" }, Db.Auditoria("PuntoCobranza", Emp));
+        Assert.True(te.InsertarPuntoCobranza("P401A", "Otra empresa", "0", "0", Usr, 402)); // editing P401A leaves company 402's P401A as it was
+        Assert.True(te.ModificarPuntoCobranza("P401A", "Centro", "0", "0", Usr, Emp));
+        Assert.Equal("Otra empresa", Db.Scalar("SELECT MAX(RTRIM(DESPUNTOCOBRANZA)) FROM PUNTOCOBRANZA WHERE CODEMPRESA = 402 AND NUMPUNTOCOBRANZA = 'P401A'"));
     }
 }
