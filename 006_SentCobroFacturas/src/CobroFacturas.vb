@@ -387,8 +387,11 @@ Public Class CobroFacturas
         da = New SqlClient.SqlDataAdapter(sql, cnn)
         ds = New DataSet
         ' The connection is closed right after Fill, and the caller gets a disconnected DataSet.
-        da.Fill(ds)
-        ser.Cerrar(cnn)
+        Try
+            da.Fill(ds)
+        Finally
+            ser.Cerrar(cnn)
+        End Try
         Return ds
     End Function
     Public Function DsRecorrerDescripcion(ByVal CodigoIngreso As Long, ByVal codEmpresa As Long) As DataSet
@@ -439,9 +442,9 @@ Public Class CobroFacturas
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            ' The connection stays open for the returned reader. On error the message is shown and
+            ' Closing the returned reader closes the connection. On error the message is shown and
             ' the function returns Nothing.
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -471,7 +474,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -490,7 +493,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -508,7 +511,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -525,7 +528,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)
@@ -545,7 +548,7 @@ Public Class CobroFacturas
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Catch ex As Exception
             MsgBox(ex.ToString)

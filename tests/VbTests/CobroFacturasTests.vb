@@ -114,6 +114,9 @@ Public Class CobroFacturasTests
         Dim cot = Leer(cf.RecorrerCotizacion(Emp))
         Assert.Equal(1, cot.Rows.Count)
         Assert.Equal({"Dólares", 7300D, 7400D, "15/03/2025"}, Fila(cot))
+        ' Closing each reader gives its connection back.
+        Assert.Equal(0, Fugas(Sub() Array.ForEach({cf.DsRecorrerFacturasCobradas(cod), cf.DsRecorrerFormasCobro(cod), cf.DsRecorrerCheque(cod), cf.DsRecorrerTarjeta(cod),
+                                                 cf.DsRecorrerNotaCredito(cod), cf.RecorrerCotizacion(Emp)}, Sub(r) Leer(r))))
     End Sub
 
     <Fact>
