@@ -127,6 +127,7 @@ Public Class CierreCajaAutomatico
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -235,6 +236,7 @@ Public Class CierreCajaAutomatico
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -331,7 +333,7 @@ Public Class CierreCajaAutomatico
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
-            dr = comando.ExecuteReader
+            dr = comando.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
 
         Catch ex As Exception
@@ -396,6 +398,7 @@ Public Class CierreCajaAutomatico
             MsgBox(ex.Message)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -547,7 +550,7 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
-            dr = comando.ExecuteReader
+            dr = comando.ExecuteReader(CommandBehavior.CloseConnection)
 
             Return dr
 
@@ -702,6 +705,7 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
         Catch ex As Exception
             MsgBox(ex.ToString)
         Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function

@@ -248,7 +248,7 @@ Partial Public Class Funcion
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
 
@@ -315,7 +315,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -377,7 +377,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -425,7 +425,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -475,7 +475,7 @@ Partial Public Class Funcion
 
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -525,12 +525,13 @@ Partial Public Class Funcion
         sql = " SELECT @costo" & _
                "*  (" & _
                "SELECT ISNULL(FACTORVENTA,0) FROM COTIZACION WHERE CODMONEDA = " & codigo_de_moneda_del_articulo & _
-               "  AND FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) FROM COTIZACION WHERE CODMONEDA = " & _
+               "  AND CODEMPRESA = @codempresa AND FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) FROM COTIZACION WHERE CODEMPRESA = @codempresa AND CODMONEDA = " & _
                codigo_de_moneda_del_articulo & ")) AS PRECIO "
 
         Try
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@costo", Decimal.Parse(ultimo_costo_articulo, NumberStyles.Float, CultureInfo.InvariantCulture))
+            cmd.Parameters.AddWithValue("@codempresa", If(codigo_empresa, ""))
             dr = cmd.ExecuteReader
 
             Try
@@ -548,7 +549,7 @@ Partial Public Class Funcion
         Catch ex As Exception
             MsgBox(ex.Message)
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
     End Function

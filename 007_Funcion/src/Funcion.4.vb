@@ -84,7 +84,7 @@ Partial Public Class Funcion
     'Importe con cantidad de decimales (importe, cantidad de decimales)
     Public Function Ajuste(ByVal importe As Decimal, ByVal candecimales As Integer)
         Dim Valor As Decimal
-        If importe - Int(importe) = 0.5 Then
+        If importe - Int(importe) = 0.5 And candecimales = 0 Then
             importe = importe + 0.01
         End If
         Valor = Math.Round(importe, candecimales)
@@ -140,6 +140,8 @@ Partial Public Class Funcion
             Return dt_sueldo
         Catch ex As Exception
 
+        Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Function CargarBuscadorGrilla(ByVal nombre_tabla As String, _
@@ -210,6 +212,8 @@ Partial Public Class Funcion
             Return dt
         Catch ex As Exception
             MsgBox(ex.ToString)
+        Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
     Public Shared Function NumeroaLetras(ByVal vnum As Decimal) As String
@@ -334,6 +338,8 @@ Partial Public Class Funcion
                         sp = sp + smil(cWord)
                     End If
                 End If
+            ElseIf cWord = 3 And Val(sub4) <> 0 Then
+                sp = sp + smil(cWord)
             End If
 
             cWord = cWord - 1

@@ -73,7 +73,7 @@ Partial Public Class Funcion
         cnn = New SqlConnection
         cnn = ser.Abrir()
         Dim Comando As SqlCommand = cnn.CreateCommand
-        b = DateTime.Parse(Now, formato)
+        b = DateTime.Parse(Now.ToString(formato), formato)
         strFecha = b
         Dim transaccion As SqlTransaction = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarGlobal")
         Comando.Connection = cnn

@@ -1,7 +1,10 @@
 ' The tests' own SQL (master data and checks) through plain SqlClient, on the connection setting "BD";
-' a reader's rows; message boxes closed; connections left open.
+' a reader's rows; message boxes closed; connections left open; another culture.
 Imports System.Data.SqlClient
 Imports System.Windows.Forms
+
+' Fugas counts the process's connections, so no other test may open any meanwhile.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Module Db
     ''' <summary>Rows of sql, whose values are passed as @p0, @p1, ...</summary>
@@ -53,6 +56,17 @@ Public Module Db
             a()
         Finally
             RemoveHandler Application.Idle, cerrar
+        End Try
+    End Sub
+
+    ''' <summary>Runs a with the thread's culture set to another one, as on a machine set up for it.</summary>
+    Public Sub EnCultura(nombre As String, a As Action)
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo(nombre)
+        Try
+            a()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
         End Try
     End Sub
 

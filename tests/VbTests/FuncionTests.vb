@@ -88,12 +88,17 @@ Public Class FuncionTests
         Assert.Equal({"AQUINO, JUAN", "ROJAS, EVA"}, Col(f.BuscarMovimientoVenta(790, 1), "Descripcion"))
         Assert.Equal({"BENITEZ, LUIS"}, Col(f.BuscarComprobanteCompra(790, 1), "Descripcion"))
         Assert.Equal({"AQUINO, JUAN", "ROJAS, EVA"}, Col(f.BuscarComprobanteVenta(790, 1), "Descripcion"))
+        ' closing each reader, and each grid load, gives the connection back
+        Assert.Equal(0, Fugas(Sub() Array.ForEach({f.BuscarMovimientoCompra(790, 1), f.BuscarMovimientoVenta(790, 1), f.BuscarComprobanteCompra(790, 1), f.BuscarComprobanteVenta(790, 1)}, Sub(r) Leer(r))))
+        Assert.Equal(0, Fugas(Sub() f.CargarBuscadorGrilla("SUCURSAL", "CODSUCURSAL", "NUMSUCURSAL", "DESSUCURSAL", "790", 1)))
     End Sub
 
     <Fact>
     Public Sub Job25_InsertarAndEjecutarScript()
         Assert.True(f.Insertar("INSERT INTO EMPRESA (CODEMPRESA, NOMFANTASIA) VALUES (798, 'INSERTADA')"))
         Assert.Equal("INSERTADA", CStr(Scalar("SELECT NOMFANTASIA FROM EMPRESA WHERE CODEMPRESA = 798")).Trim)
+        ' also where the machine writes dates another way
+        EnCultura("ko-KR", Sub() Assert.True(f.Insertar("UPDATE EMPRESA SET NOMFANTASIA = 'INSERTADA' WHERE CODEMPRESA = 798")))
         Dim archivo = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(Funcion.Funcion).Assembly.Location), "SCRIPT.SQL")
         IO.File.Delete(archivo) ' one left by a broken run
         Assert.False(f.EjecutarScript())
@@ -132,6 +137,7 @@ Public Class FuncionTests
         Assert.False(f.ExistePrioridad("MONEDA", "CODMONEDA", 790))
         Dim sueldo = f.Sueldo(790).Rows(0)
         Assert.Equal({8D, 26D, 1D, 0D}, {sueldo("HORASLABORALES"), sueldo("DIASLABORALES"), sueldo("SUELDO"), sueldo("IPS")}.Select(Function(o) CDec(o)))
+        Assert.Equal(0, Fugas(Sub() f.Sueldo(790)))
         For Each ds In {f.TarjetaDE(), f.TipoPagoDE(), f.Procesadora()}
             Dim t = ds.Tables(0)
             Assert.Equal("NO ASIGNADO", t.Rows(0)("Nombre"))
@@ -144,6 +150,8 @@ Public Class FuncionTests
         ' 1 US$ = 7400 Gs (the latest sale rate)
         Assert.Equal(77700D, f.calcular_precio("10.5", 792, 791, "790"))
         Assert.Equal(10.5D, f.calcular_precio("77700", 791, 792, "790"))
+        ' another company's later rate of the same currency is not 790's
+        Ins("COTIZACION", "CODMONEDA, CODEMPRESA, FECHAMOVIMIENTO, FACTORCOBRO, FACTORVENTA", 792, 799, #1/1/2030#, 9000, 9000)
         Assert.Equal(77700D, f.calcular_precio_moneda_principal("10.5", 792, "790"))
     End Sub
 

@@ -6,8 +6,9 @@ Public Class HelpersTests
     <Fact>
     Public Sub TextAndNumberHelpers()
         Assert.Equal("UN MIL DOSCIENTOS TREINTA Y CUATRO CON 50/100", Funcion.Funcion.NumeroaLetras(1234.5D).Trim)
+        Assert.Equal("DOS MIL MILLONES QUINIENTOS MIL", Funcion.Funcion.NumeroaLetras(2000500000D).Trim)
         Assert.Equal("abc", Funcion.Funcion.AllTrim("  abc "))
-        Assert.Equal(3D, f.Ajuste(2.5D, 0))
+        Assert.Equal({3D, 2.5D}, {f.Ajuste(2.5D, 0), f.Ajuste(2.5D, 2)})
         Assert.Equal("1.234,56", f.AjusteDecimalesString(1234.5678D, 2))
         Assert.Equal("0101 0202 ", f.cdcpartir("0101020203030404050506060707080809091010111"& "1").Substring(0, 10))
         Assert.Equal("", f.cdcpartir("123"))
