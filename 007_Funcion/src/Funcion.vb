@@ -216,10 +216,11 @@ Partial Public Class Funcion
             Try
                 dr.Read()
                 b = dr.Item("Resultado")
-                If b <> "" Or b <> 0 Then
+                If b <> "" And b <> 0 Then
                     temp = " Compras"
                     Return temp
                 End If
+                dr.Close()
             Catch ex As Exception
                 dr.Close()
             End Try
@@ -230,7 +231,7 @@ Partial Public Class Funcion
             Try
                 dr.Read()
                 b = dr.Item("Resultado")
-                If b <> "" Or b <> 0 Then
+                If b <> "" And b <> 0 Then
                     temp = " Ventas"
                     Return temp
                 End If
