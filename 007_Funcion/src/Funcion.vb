@@ -257,7 +257,7 @@ Partial Public Class Funcion
             cmd.Parameters.AddWithValue("@usuario", If(nombre_usuario, ""))
             cmd.Parameters.AddWithValue("@password", If(password, ""))
             cmd.Parameters.AddWithValue("@empresa", codigo_empresa.ToString())
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
         End Try
@@ -474,7 +474,7 @@ Partial Public Class Funcion
         End Select
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -493,7 +493,7 @@ Partial Public Class Funcion
         End Select
         Try
             cmd = New SqlCommand(sql, cnn)
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
         End Try
@@ -514,7 +514,7 @@ Partial Public Class Funcion
         Try
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@empresa", If(cod_empresa, ""))
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 
@@ -535,7 +535,7 @@ Partial Public Class Funcion
         Try
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@empresa", If(codigo_empresa, ""))
-            dr = cmd.ExecuteReader()
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
             Return dr
         Finally
 

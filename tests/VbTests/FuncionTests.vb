@@ -89,7 +89,9 @@ Public Class FuncionTests
         Assert.Equal({"BENITEZ, LUIS"}, Col(f.BuscarComprobanteCompra(790, 1), "Descripcion"))
         Assert.Equal({"AQUINO, JUAN", "ROJAS, EVA"}, Col(f.BuscarComprobanteVenta(790, 1), "Descripcion"))
         ' closing each reader, and each grid load, gives the connection back
-        Assert.Equal(0, Fugas(Sub() Array.ForEach({f.BuscarMovimientoCompra(790, 1), f.BuscarMovimientoVenta(790, 1), f.BuscarComprobanteCompra(790, 1), f.BuscarComprobanteVenta(790, 1)}, Sub(r) Leer(r))))
+        Assert.Equal(0, Fugas(Sub() Array.ForEach({f.BuscarMovimientoCompra(790, 1), f.BuscarMovimientoVenta(790, 1), f.BuscarComprobanteCompra(790, 1), f.BuscarComprobanteVenta(790, 1),
+                                                 f.Buscar("CODSUCURSAL", "NUMSUCURSAL", "DESSUCURSAL", "SUCURSAL", "790"), f.ConBuscar("CODPROVEEDOR", "APELLIDO", "PROVEEDOR"), f.BuscarCuenta("790", 1),
+                                                 f.BuscarMovimiento(790, 1), f.Buscar_Tabla("CODSUCURSAL", "NUMSUCURSAL", "DESSUCURSAL", "SUCURSAL", "CODEMPRESA =", 790)}, Sub(r) Leer(r))))
         Assert.Equal(0, Fugas(Sub() f.CargarBuscadorGrilla("SUCURSAL", "CODSUCURSAL", "NUMSUCURSAL", "DESSUCURSAL", "790", 1)))
     End Sub
 
@@ -179,6 +181,7 @@ Public Class FuncionTests
         End Using
         Assert.Empty(Col(f.usuario("ANA", "otra", 790), "codigo"))
         Assert.Empty(Col(f.usuario("ANA", "clave790", 791), "codigo"))
+        Assert.Equal(0, Fugas(Sub() Leer(f.usuario("ANA", "clave790", 790))))
     End Sub
 
     <Fact>
