@@ -55,7 +55,7 @@ Partial Public Class Funcion
                 End If
 
                 If StockIn <> 0 Then
-                    Costo = CStr(StockIn)
+                    Costo = StockIn.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
                     'ACTUALIZAR COSITO DE VENTA
@@ -81,7 +81,7 @@ Partial Public Class Funcion
                     StockIn = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA = CAST('" & Fecha_Min & "' AS DATETIME) ---", "", 0)
-                    Costo = CStr(StockIn)
+                    Costo = StockIn.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
                     ser.Abrir(cnn)
@@ -161,7 +161,7 @@ Partial Public Class Funcion
                 End If
 
                 If StockIn <> 0 Then
-                    Costo = CStr(StockIn)
+                    Costo = StockIn.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
                     'ACTUALIZAR COSITO DE VENTA
@@ -181,7 +181,7 @@ Partial Public Class Funcion
                     StockIn = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA = CAST('" & Fecha_Min & "' AS DATETIME) ---", "", 0)
-                    Costo = CStr(StockIn)
+                    Costo = StockIn.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
 
@@ -222,6 +222,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 
@@ -253,9 +254,12 @@ Partial Public Class Funcion
                 & "       WHERE A.TIPOAJUSTE = 1 AND P.CODPRODUCTO NOT IN (@CODPOLLITO, @CODPOLLO) " & vbCrLf _
                 & "       AND P.ACTUALIZARSTOCK = 1 " & vbCrLf _
                 & "       AND A.FECHAAJUSTE <= CAST('31/12/2007' AS DATETIME) " & vbCrLf _
+                & "       AND P.CODEMPRESA = @CODEMPRESA " & condiciones.Replace("FECHA", "FECHAAJUSTE") & vbCrLf _
                 & "       ORDER BY P.CODPRODUCTO, A.FECHAAJUSTE, A.CODAJUSTE "
 
             ser.Abrir(cnn)
+            cmd = New SqlCommand
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.CommandTimeout = 0
@@ -275,7 +279,7 @@ Partial Public Class Funcion
                 Cotizacion = _Tabla.Rows(I).Item("COTIZACION")
                 Cantidad = _Tabla.Rows(I).Item("CANTIDADAJUSTEDA")
                 CostoAjuste = _Tabla.Rows(I).Item("COSTOAJUSTE")
-                Costo = Round(CostoAjuste, 5)
+                Costo = Round(CostoAjuste, 5).ToString(formato)
                 Costo = Costo.Replace(".", "")
                 Costo = Costo.Replace(",", ".")
                 If CostoAjuste <> 0 Then
@@ -315,6 +319,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 

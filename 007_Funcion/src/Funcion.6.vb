@@ -37,12 +37,12 @@ Partial Public Class Funcion
                   " ISNULL((SELECT FACTORVENTA FROM COTIZACION CO WHERE FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) AS MAXIMO FROM COTIZACION COO " & vbCrLf & _
                   " WHERE(COO.CODMONEDA = max(P.CODMONEDA)) " & vbCrLf & _
                   " AND FECHAMOVIMIENTO <= C.FECHACOMPRA) " & vbCrLf & _
-                  " AND CO.CODMONEDA = MAX(P.CODMONEDA)),0))/ SUM(CD.CANTIDADCOMPRA)) AS COSTOCOMPRAMONPRODUCTO, " & vbCrLf & _
+                  " AND CO.CODMONEDA = MAX(P.CODMONEDA)),1))/ SUM(CD.CANTIDADCOMPRA)) AS COSTOCOMPRAMONPRODUCTO, " & vbCrLf & _
                   "       MAX(P.CODMONEDA) AS CODMONEDAPRODUCTO, " & vbCrLf & _
                   " ISNULL((SELECT FACTORVENTA FROM COTIZACION CO WHERE FECHAMOVIMIENTO = (SELECT MAX(FECHAMOVIMIENTO) AS MAXIMO FROM COTIZACION COO " & vbCrLf & _
                   " WHERE(COO.CODMONEDA = max(P.CODMONEDA))" & vbCrLf & _
-                  " AND FECHAMOVIMIENTO <= C.FECHACOMPRA) AND CODEMPRESA = 1 " & vbCrLf & _
-                  " AND CO.CODMONEDA = MAX(P.CODMONEDA)),0) AS COTIZACIONFECHA " & vbCrLf & _
+                  " AND FECHAMOVIMIENTO <= C.FECHACOMPRA) AND CODEMPRESA = @CODEMPRESA " & vbCrLf & _
+                  " AND CO.CODMONEDA = MAX(P.CODMONEDA)),1) AS COTIZACIONFECHA " & vbCrLf & _
                   "       FROM COMPRAS C INNER JOIN COMPRASDETALLE CD ON CD.CODCOMPRA = C.CODCOMPRA " & vbCrLf & _
                   "       INNER JOIN PRODUCTOS P ON P.CODPRODUCTO = CD.CODPRODUCTO " & vbCrLf & _
                   "       WHERE P.CODPRODUCTO NOT IN (@CODPOLLITO, @CODPOLLO) " & vbCrLf & _
@@ -52,6 +52,8 @@ Partial Public Class Funcion
                   "        ORDER BY P.CODPRODUCTO, C.FECHACOMPRA "
 
             ser.Abrir(cnn)
+            cmd = New SqlCommand
+            cmd.Parameters.AddWithValue("@CODEMPRESA", codEmpresa)
             cmd.Connection = cnn
             cmd.CommandText = sql
             cmd.CommandTimeout = 0
@@ -72,8 +74,8 @@ Partial Public Class Funcion
                 STOCK = CalcularStockAntesFecha(codProducto, fechaCompra, codEmpresa, CODPOLLITO, CODPOLLO, 0)
                 If STOCK < 0 Then
                 End If
-                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA <= CAST('" & fechaCompra & "' AS DATETIME) ---", "", "") = 0 Then
-                    costoAnterior = CalcularCostoAnterior(codProducto, fechaCompra, 1, 1)
+                If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA < CAST('" & fechaCompra & "' AS DATETIME) ---", "", "") = 0 Then
+                    costoAnterior = CalcularCostoAnterior(codProducto, fechaCompra, codMonedaProducto, cotizacionFecha)
                 Else
                     Dim fechaMaxima As String
                     fechaMaxima = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA < CAST('" & fechaCompra & "' AS DATETIME) ---", "", 0)
@@ -88,13 +90,15 @@ Partial Public Class Funcion
                         costoProm = Math.Round(((STOCK * costoAnterior) + (CantidadComprada * CostoCompraMonProduto)) / (STOCK + CantidadComprada), 5)
                 End Select
 
-                CSTPRO = Math.Round(costoProm, 5)
+                CSTPRO = Math.Round(costoProm, 5).ToString(formato)
                 CSTPRO = CSTPRO.Replace(".", "")
                 CSTPRO = CSTPRO.Replace(",", ".")
-                CSTCOM = Math.Round(costoAnterior, 5)
+                CSTCOM = Math.Round(costoAnterior, 5).ToString(formato)
                 CSTCOM = CSTCOM.Replace(".", "")
                 CSTCOM = CSTCOM.Replace(",", ".")
                 ser.Abrir(cnn)
+                cmd = New SqlCommand
+                cmd.Parameters.AddWithValue("@COTIZACIONFECHA", cotizacionFecha)
                 cmd.Connection = cnn
                 sql = ""
                 sql = " UPDATE COMPRASDETALLE SET COSTOPROMEDIO = " & CSTPRO & ", " & vbCrLf & _
@@ -105,7 +109,7 @@ Partial Public Class Funcion
                       "                           AND CD.CODPRODUCTO = " & codProducto & " AND C.CODMONEDA = " & codMonedaProducto & " )" & vbCrLf & _
                       "       AND CODPRODUCTO = " & codProducto & " " & vbCrLf & _
                       " DECLARE @CODCOMPRA  NUMERIC(18), @COTIZACION1 NUMERIC(18,5), @AUX NUMERIC(18,5), @COTI NUMERIC(18,5), @AUX1 NUMERIC(18,5) " & vbCrLf & _
-                      " SET @COTI = 5000 " & vbCrLf & _
+                      " SET @COTI = @COTIZACIONFECHA " & vbCrLf & _
                       " DECLARE CURSORCOMPRAS CURSOR STATIC FOR " & vbCrLf & _
                       " SELECT C.CODCOMPRA, C.COTIZACION1  FROM COMPRAS C INNER JOIN COMPRASDETALLE CD ON CD.CODCOMPRA = C.CODCOMPRA " & vbCrLf & _
                       " WHERE C.FECHACOMPRA = CAST('" & fechaCompra & "' AS DATETIME) " & vbCrLf & _
@@ -156,6 +160,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             ActualizarCostoPromedioCompra = False
         Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -170,7 +175,7 @@ Partial Public Class Funcion
             Dim codAjuste As Long = 0
             Dim tipoAjuste As Long
             Dim codMonedaAnterior As Long
-            Dim cotizacionAnterior As Long
+            Dim cotizacionAnterior As Decimal
 
             fechaCompra = Descripcion_Tabla("ISNULL(CONVERT(VARCHAR(10), MAX(FECHACOMPRA), 103), '0')", "COMPRAS C INNER JOIN COMPRASDETALLE CD ON CD.CODCOMPRA = C.CODCOMPRA ", "CD.CODPRODUCTO = " & codProducto & " AND C.FECHACOMPRA < CAST('" & fecha & "' AS DATETIME) ---", "", 0)
             If fechaCompra <> "0" Then
@@ -182,7 +187,7 @@ Partial Public Class Funcion
                     costoPromedio = (costoPromedio * cotizacionAnterior) / cotizacionCompra
                 End If
             Else 'en el caso que no exista no existe compra anterior a la considerada se busca un costo en ajuste
-                fechaCompra = Descripcion_Tabla("CONVERT(VARCHAR(10), FECHAAJUSTE, 103)", "AJUSTE A INNER JOIN AJUSTEDETALLE AD ON AD.CODAJUSTE = A.CODAJUSTE ", "A.TIPOAJUSTE = 1 AND AD.CODPRODUCTO = " & codProducto & " AND A.FECHAAJUSTE < CAST('" & fecha & "' AS DATETIME) ---", "", 0)
+                fechaCompra = Descripcion_Tabla("ISNULL(CONVERT(VARCHAR(10), MAX(FECHAAJUSTE), 103), '0')", "AJUSTE A INNER JOIN AJUSTEDETALLE AD ON AD.CODAJUSTE = A.CODAJUSTE ", "A.TIPOAJUSTE = 1 AND AD.CODPRODUCTO = " & codProducto & " AND A.FECHAAJUSTE < CAST('" & fecha & "' AS DATETIME) ---", "", 0)
                 If fechaCompra <> "0" Then
                     codAjuste = Maximo("A.CODAJUSTE", "AJUSTE A INNER JOIN AJUSTEDETALLE AD ON AD.CODAJUSTE = A.CODAJUSTE WHERE A.TIPOAJUSTE = 1 AND AD.CODPRODUCTO = " & codProducto & " AND A.FECHAAJUSTE = CAST('" & fechaCompra & "' AS DATETIME)")
                     costoPromedio = Descripcion_Tabla("''), (COSTOPROMEDIO", "AJUSTEDETALLE", "CODPRODUCTO = " & codProducto & " AND CODAJUSTE = " & codAjuste & " ---", codAjuste, 0)
@@ -257,7 +262,7 @@ Partial Public Class Funcion
                 End If
 
                 codOrdenProduccion = dt.Rows(i).Item("CODORDENPRODUCCION")
-                CSTPRO = costoAnterior
+                CSTPRO = costoAnterior.ToString(formato)
                 CSTPRO = CSTPRO.Replace(".", "")
                 CSTPRO = CSTPRO.Replace(",", ".")
                 ser.Abrir(cnn)
@@ -293,6 +298,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             ActualizarCostoPromedioOrdenProduccion = False
         Finally
+            ser.Cerrar(cnn)
         End Try
 
     End Function

@@ -24,7 +24,7 @@ Partial Public Class Funcion
         Try
             sql = ""
             sql = " SELECT MAX(IP.CODSUCURSAL) AS CODSUCURSAL, MAX(IP.CODINGRESOPROTER) AS CODINGRESOPROTER, MAX(IPD.CODPRODUCTO) AS CODPRODUCTO, MAX(RTRIM(P.CODIGOBARRA)) AS PRODUCTO, MAX(RTRIM(P.DESPRODUCTO)) AS DESPRODUCTO, " & vbCrLf &
-                  "       MAX(IP.FECHACOMPROBANTE) AS FECHA, SUM(IPD.CANTIDAD) AS CANTIDAD, AVG(IPD.COSTO) AS COSTO, MAX(IP.CODMONEDA) AS CODMONEDAINGRESO, MAX(P.CODMONEDA) AS CODMONEDAPRODUCTO, MAX(IP.COTIZACION1) AS COTIZACION " & vbCrLf &
+                  "       MAX(IP.FECHACOMPROBANTE) AS FECHA, SUM(IPD.CANTIDAD) AS CANTIDAD, SUM(IPD.CANTIDAD * IPD.COSTO) / SUM(IPD.CANTIDAD) AS COSTO, MAX(IP.CODMONEDA) AS CODMONEDAINGRESO, MAX(P.CODMONEDA) AS CODMONEDAPRODUCTO, MAX(IP.COTIZACION1) AS COTIZACION " & vbCrLf &
                   "       FROM PRODUCCIONINGRESOPRODUCTO IP INNER JOIN PRODUCCIONINGRESOPRODUCTODET IPD ON IP.CODINGRESOPROTER = IPD.CODINGRESOPROTER " & vbCrLf &
                   "       INNER JOIN PRODUCTOS P ON P.CODPRODUCTO = IPD.CODPRODUCTO " & vbCrLf &
                   "       WHERE P.ACTUALIZARSTOCK = 1 " & vbCrLf &
@@ -55,7 +55,7 @@ Partial Public Class Funcion
                 fechaTexto = tablaPRODUCTO.Rows(i)("FECHA")
 
                 'Obtiene el costo anterior
-                Dim cant As Long = Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA <= CAST('" & fechaTexto & "' AS DATETIME) ---", "", "")
+                Dim cant As Long = Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA < CAST('" & fechaTexto & "' AS DATETIME) ---", "", "")
                 If cant = 0 Then 'No hay costo promedio hacia atrás
                     costoPromedioAnterior = CalcularCostoAnterior(codProducto, fechaTexto, 1, 1)
                 Else
@@ -78,11 +78,11 @@ Partial Public Class Funcion
 
                 Select Case stock
                     Case 0
-                        costoPromedio = costoPromedioActual
+                        costoPromedio = costoPromedioActual.ToString(formato)
                     Case Is < 0
-                        costoPromedio = costoPromedioActual
+                        costoPromedio = costoPromedioActual.ToString(formato)
                     Case Is > 0
-                        costoPromedio = Round(((stock * costoPromedioAnterior) + (cantidadIngreso * costoPromedioActual)) / (stock + cantidadIngreso), 5)
+                        costoPromedio = Round(((stock * costoPromedioAnterior) + (cantidadIngreso * costoPromedioActual)) / (stock + cantidadIngreso), 5).ToString(formato)
                 End Select
 
                 costoPromedio = costoPromedio.Replace(".", "")
@@ -130,7 +130,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
     End Function
@@ -178,7 +178,7 @@ Partial Public Class Funcion
                 codTransferencia = tablaPRODUCTO.Rows(i)("CODTRANSFERENCIA")
 
 
-                costoPromedioTexto = costoPromedioActual
+                costoPromedioTexto = costoPromedioActual.ToString(formato)
                 costoPromedioTexto = costoPromedioTexto.Replace(".", "")
                 costoPromedioTexto = costoPromedioTexto.Replace(",", ".")
 
@@ -209,7 +209,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             Return False
         Finally
-
+            ser.Cerrar(cnn)
         End Try
 
     End Function

@@ -263,9 +263,11 @@ Partial Public Class Funcion
                 "S.CODSISTEMAS = " & Codigo_De_Sistemas & " "
             cmd.Connection = cnn
             cmd.CommandText = sql
-            dr = cmd.ExecuteReader
+            dr = cmd.ExecuteReader(CommandBehavior.CloseConnection)
         Catch ex As Exception
             MsgBox(ex.ToString)
+            ser.Cerrar(cnn)
+            Return Nothing
         End Try
         Return dr
     End Function
@@ -342,7 +344,7 @@ Partial Public Class Funcion
                 End If
 
                 Dim ajueparaponer As String
-                ajueparaponer = System.Math.Round(costo, 5)
+                ajueparaponer = System.Math.Round(costo, 5).ToString(formato)
                 ajueparaponer = ajueparaponer.Replace(".", "")
                 ajueparaponer = ajueparaponer.Replace(",", ".")
                 ser.Abrir(cnn)
@@ -369,6 +371,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 

@@ -16,7 +16,7 @@ Partial Public Class Funcion
 
             sql = ""
             sql = " SELECT MAX(IP.CODSUCURSAL) AS CODSUCURSAL, MAX(IP.CODINGRESOPROTER) AS CODINGRESOPROTER, MAX(IPD.CODPRODUCTO) AS CODPRODUCTO, MAX(RTRIM(P.CODIGOBARRA)) AS PRODUCTO, MAX(RTRIM(P.DESPRODUCTO)) AS DESPRODUCTO, 
-       MAX(IP.FECHACOMPROBANTE) AS FECHA, SUM(IPD.CANTIDAD) AS CANTIDAD, AVG(IPD.COSTO) AS COSTO, MAX(IP.CODMONEDA) AS CODMONEDAINGRESO, MAX(P.CODMONEDA) AS CODMONEDAPRODUCTO, MAX(IP.COTIZACION1) AS COTIZACION 
+       MAX(IP.FECHACOMPROBANTE) AS FECHA, SUM(IPD.CANTIDAD) AS CANTIDAD, SUM(IPD.CANTIDAD * IPD.COSTO) / SUM(IPD.CANTIDAD) AS COSTO, MAX(IP.CODMONEDA) AS CODMONEDAINGRESO, MAX(P.CODMONEDA) AS CODMONEDAPRODUCTO, MAX(IP.COTIZACION1) AS COTIZACION 
        FROM PRODUCCIONDERIVADOINGRESOPRODUCTO IP INNER JOIN PRODUCCIONDERIVADOINGRESOPRODUCTODET IPD ON IP.CODINGRESOPROTER = IPD.CODINGRESOPROTER 
        INNER JOIN PRODUCTOS P ON P.CODPRODUCTO = IPD.CODPRODUCTO 
        WHERE P.ACTUALIZARSTOCK = 1 
@@ -43,7 +43,7 @@ Partial Public Class Funcion
                 CODPRODUCTO = dtRes.Rows(Total)("CODPRODUCTO")
                 DESPRODUCTO = dtRes.Rows(Total)("DESPRODUCTO")
                 FechaIngreso = dtRes.Rows(Total)("FECHA")
-                If (Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CODPRODUCTO & " AND FECHA <= CAST('" & FechaIngreso & "' AS DATETIME) ---", "", "")) = 0 Then
+                If (Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CODPRODUCTO & " AND FECHA < CAST('" & FechaIngreso & "' AS DATETIME) ---", "", "")) = 0 Then
                     CostoAnt = CalcularCostoAnterior(CODPRODUCTO, FechaIngreso, 1, 1)
                 Else
                     Dim fechaanterior As String
@@ -59,12 +59,12 @@ Partial Public Class Funcion
                 Precio = dtRes.Rows(Total)("COSTO")
                 Select Case Stock
                     Case 0
-                        CostoPromedio = Precio
+                        CostoPromedio = Precio.ToString(formato)
 
                     Case Is < 0
-                        CostoPromedio = Precio
+                        CostoPromedio = Precio.ToString(formato)
                     Case Is > 0
-                        CostoPromedio = CDec(Math.Round(((Stock * CostoAnt) + (CantidadIngreso * Precio)) / (Stock + CantidadIngreso), 5))
+                        CostoPromedio = CDec(Math.Round(((Stock * CostoAnt) + (CantidadIngreso * Precio)) / (Stock + CantidadIngreso), 5)).ToString(formato)
                 End Select
                 CostoPromedio = CostoPromedio.Replace(".", "")
                 'ESTA ES LA FUNCIONALIDAD PARA PONER GUARANAES EL COSTO PROMEDIO
@@ -107,6 +107,7 @@ Partial Public Class Funcion
             MsgBox(ex.ToString)
             Return False
         Finally
+            ser.Cerrar(cnn)
         End Try
     End Function
 

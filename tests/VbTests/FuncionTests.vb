@@ -202,6 +202,7 @@ Public Class FuncionTests
             Assert.True(r.Read())
             Assert.Equal({"07", "CONTABILIDAD 790"}, {r("NUMSISTEMAS"), r("DESSISTEMAS")}.Select(Function(o) CStr(o)))
         End Using
+        Assert.Equal(0, Fugas(Sub() Leer(f.FechaSistema(sis, 790))))
     End Sub
 
     <Fact>
