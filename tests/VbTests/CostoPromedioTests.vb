@@ -71,36 +71,30 @@ Public Class CostoPromedioTests
 
     <Fact>
     Public Sub Job33_RecalculoCostoPromedio()
-        Dim antes = CultureInfo.CurrentCulture
         For Each cultura In {"es-PY", "en-GB"}  ' then the same under a culture whose decimal separator is a point
-            CultureInfo.CurrentCulture = New CultureInfo(cultura)
-            Try
-                SinDialogos(
-                    Sub()
-                        Assert.True(f.EliminarCostoPromedio(Emp, " AND FECHA > CAST('31/12/2007' AS DATETIME)"))
-                        If cultura = "es-PY" Then Assert.Equal("711 15/12/2007 7", Costos())  ' the stale cost, replaced by the first run
-                        Assert.True(f.ActualizarCostoPromedioAjusteInicial(1, Emp, 0, 0, ""))
-                        Assert.True(f.ActualizarCostoPromedioCompra(1, Emp, 0, 0, " AND P.CODEMPRESA = 710"))
-                        Assert.True(f.ActualizarCostoPromedioAjustePositivoNegativo(1, Emp, 0, 0, " AND P.CODEMPRESA = 710"))
-                        Assert.True(f.ActualizarCostoPromedioOrdenProduccion(1, Emp, ""))
-                        Assert.True(f.ActualizarCostoPromedioIngresoProduccion(1, Emp, " AND P.CODEMPRESA = 710", 0, 0))
-                        Assert.True(f.ActualizarCostoPromedioIngresoProduccionDerivado(1, Emp, " AND P.CODEMPRESA = 710", 0, 0))
-                        Assert.True(f.ActualizarCostoVenta(1, Emp, " AND FECHA >= CAST('1/1/2024' AS DATETIME)", 0, 0))
-                        Assert.True(f.ActualizarCostoDevolucionVenta(1, Emp, "", 0, 0))
-                        Assert.True(f.ActualizarCostoPromedioTransferenciasBalanceados(Emp, "", 0, 0))
-                        ' last purchase before 1/3 (US$) x 7000 back in Gs.; with none before, the initial adjustment's cost
-                        Assert.Equal(1237.53D, f.CalcularCostoAnterior(A, "1/3/2024", 711, 1))
-                        Assert.Equal(1000D, f.CalcularCostoAnterior(A, "1/1/2024", 711, 1))
-                        ' company 720, each run twice
-                        For i = 1 To 2
-                            Assert.True(f.ActualizarCostoPromedioCompra(1, 720, 0, 0, " AND P.CODEMPRESA = 720"))
-                            Assert.True(f.ActualizarCostoPromedioIngresoProduccion(1, 720, " AND P.CODEMPRESA = 720", 0, 0))
-                        Next
-                        Assert.True(f.ActualizarCostoPromedioAjustePositivoNegativo(1, 720, 0, 0, " AND P.CODEMPRESA = 720"))
-                    End Sub)
-            Finally
-                CultureInfo.CurrentCulture = antes
-            End Try
+            EnCultura(cultura, Sub() SinDialogos(
+                Sub()
+                    Assert.True(f.EliminarCostoPromedio(Emp, " AND FECHA > CAST('31/12/2007' AS DATETIME)"))
+                    If cultura = "es-PY" Then Assert.Equal("711 15/12/2007 7", Costos())  ' the stale cost, replaced by the first run
+                    Assert.True(f.ActualizarCostoPromedioAjusteInicial(1, Emp, 0, 0, ""))
+                    Assert.True(f.ActualizarCostoPromedioCompra(1, Emp, 0, 0, " AND P.CODEMPRESA = 710"))
+                    Assert.True(f.ActualizarCostoPromedioAjustePositivoNegativo(1, Emp, 0, 0, " AND P.CODEMPRESA = 710"))
+                    Assert.True(f.ActualizarCostoPromedioOrdenProduccion(1, Emp, ""))
+                    Assert.True(f.ActualizarCostoPromedioIngresoProduccion(1, Emp, " AND P.CODEMPRESA = 710", 0, 0))
+                    Assert.True(f.ActualizarCostoPromedioIngresoProduccionDerivado(1, Emp, " AND P.CODEMPRESA = 710", 0, 0))
+                    Assert.True(f.ActualizarCostoVenta(1, Emp, " AND FECHA >= CAST('1/1/2024' AS DATETIME)", 0, 0))
+                    Assert.True(f.ActualizarCostoDevolucionVenta(1, Emp, "", 0, 0))
+                    Assert.True(f.ActualizarCostoPromedioTransferenciasBalanceados(Emp, "", 0, 0))
+                    ' last purchase before 1/3 (US$) x 7000 back in Gs.; with none before, the initial adjustment's cost
+                    Assert.Equal(1237.53D, f.CalcularCostoAnterior(A, "1/3/2024", 711, 1))
+                    Assert.Equal(1000D, f.CalcularCostoAnterior(A, "1/1/2024", 711, 1))
+                    ' company 720, each run twice
+                    For i = 1 To 2
+                        Assert.True(f.ActualizarCostoPromedioCompra(1, 720, 0, 0, " AND P.CODEMPRESA = 720"))
+                        Assert.True(f.ActualizarCostoPromedioIngresoProduccion(1, 720, " AND P.CODEMPRESA = 720", 0, 0))
+                    Next
+                    Assert.True(f.ActualizarCostoPromedioAjustePositivoNegativo(1, 720, 0, 0, " AND P.CODEMPRESA = 720"))
+                End Sub))
             ' A: 10 at 1000 + 10 at 1300 -> 1150; 13 + 7 at 1400 -> 1237,5. B: 4 x 1237,5 / 2 = 2475 (also on the 1st of its
             ' month, as B had no cost yet); 2 + 2 at 2625 -> 2550
             Assert.Equal("711 15/12/2007 1000|711 10/01/2024 1150|711 05/02/2024 1237.5|712 01/02/2024 2475|712 12/02/2024 2475|712 20/02/2024 2550", Costos())
