@@ -2,8 +2,9 @@
 # Mail and DNS stand-ins for 003_Emailer's tests (not real servers). Run by test.sh inside its private
 # network and mount namespace, never on the machine itself: makes a certificate for localhost/127.0.0.1,
 # trusts it in this namespace only (system bundle and Mono's store, bind-mounted copies), points
-# /etc/resolv.conf at dnsmasq serving a small zone, and starts the SMTP stand-in (stubs/Smtp) on
-# port 2525, user erp@erp.test, password clave, writing mail to /tmp/erp-mail/mail.
+# /etc/resolv.conf at dnsmasq serving a small zone (py.erp.test authoritatively, so ANY gets no records
+# there, as many servers answer it), and starts the SMTP stand-in (stubs/Smtp) on port 2525, user
+# erp@erp.test, password clave, refusing recipients outside erp.test, writing mail to /tmp/erp-mail/mail.
 # Usage: start-mail.sh start|stop
 set -euo pipefail
 [ -n "${ERP_IN_NS:-}" ] || { echo "start-mail.sh runs only inside test.sh's namespace"; exit 1; }
@@ -28,6 +29,9 @@ no-hosts
 local=/erp.test/
 host-record=correo.erp.test,127.0.0.1,::1
 mx-host=erp.test,correo.erp.test,10
+auth-zone=py.erp.test
+auth-server=ns.erp.test
+mx-host=py.erp.test,correo.erp.test,10
 pid-file=$run/dnsmasq.pid
 CONF
 dnsmasq -C dns.conf

@@ -1,6 +1,7 @@
 // SMTP stand-in (not a real mail server) for 003_Emailer's tests, on the SmtpServer package: listens on
 // 127.0.0.1 at the given ports, offers STARTTLS with the given certificate, takes mail only after AUTH
-// with the given user and password, and writes each message as an .eml file into the folder, headed by
+// with the given user and password, refuses recipients outside erp.test (550, as a server that relays
+// for no other domain), and writes each message as an .eml file into the folder, headed by
 // X-Envelope-To (the RCPT TO addresses, so BCC shows), X-Port (the port it came in on) and X-Tls
 // (whether the session was encrypted).
 // Usage: Smtp <folder> <user> <password> <cert.pem> <key.pem> <port>...
@@ -27,6 +28,7 @@ foreach (var port in args.Skip(5))
 #pragma warning restore SYSLIB0039
 var services = new ServiceProvider();
 services.Add(new DelegatingUserAuthenticator((user, password) => user == args[1] && password == args[2]));
+services.Add(new DelegatingMailboxFilter((c, from) => true, (c, to, from) => to.Host == "erp.test"));
 services.Add(new EmlStore(args[0]));
 await new SmtpServer.SmtpServer(options.Build(), services).StartAsync(CancellationToken.None);
 
