@@ -5,6 +5,7 @@ using System.Linq;
 using System.Net;
 using System.Threading;
 using System.Threading.Tasks;
+using System.Windows.Forms;
 using Emailer;
 using MimeKit;
 using Xunit;
@@ -41,7 +42,7 @@ public class EmailerTests
         Assert.Equal(para, dirs(m.To));
         Assert.Equal(cc, dirs(m.Cc));
         Assert.Empty(m.Bcc);
-        Assert.Equal(string.Join(", ", para, cc, bcc), m.Headers["X-Envelope-To"]);
+        Assert.Equal(string.Join(", ", new[] { para, cc, bcc }.Where(d => d != "")), m.Headers["X-Envelope-To"]);
         Assert.Equal((tls ? "2525 yes" : "2525 no"), m.Headers["X-Port"] + " " + m.Headers["X-Tls"]);
         Assert.Contains("Hola", m.HtmlBody);
         Assert.Equal(new[] { "factura.pdf", "detalle.txt" }, m.Attachments.Select(a => ((MimePart)a).FileName));
@@ -94,6 +95,25 @@ public class EmailerTests
         Assert.Equal(3, log.Texto.Split(new[] { "--Desconectado Correctamente" }, StringSplitOptions.None).Length);
         Assert.Contains("--Correo Enviado", log.Texto);
         Assert.DoesNotContain("Falle", log.Texto);
+        // One mail after the other: the first is done before the second starts.
+        Assert.True(log.Texto.IndexOf("--Desconectado Correctamente") < log.Texto.LastIndexOf("Para = "), log.Texto);
+        // Mails queued from two threads at once go out once each.
+        int hechos = 0;
+        var juntos = new Barrier(2);
+        Action cola = () => { for (int i = 0; i < 30000; i++) { if (i % 100 == 0) juntos.SignalAndWait(); EmailManager.send_mail(() => Interlocked.Increment(ref hechos), false); } };
+        Task.WaitAll(Task.Factory.StartNew(cola, TaskCreationOptions.LongRunning), Task.Factory.StartNew(cola, TaskCreationOptions.LongRunning));
+        // A recipient the server refuses: the log tells the failure, not "--Correo Enviado"; its message box is closed.
+        var rechazo = new Log();
+        var correo = Nuevo("J12 rechazo", new string[0]);
+        correo.Destinatario = "nadie@otro.test";
+        EventHandler cerrar = (s, e) => Application.OpenForms.Cast<Form>().Where(f => !f.InvokeRequired && f.Text == "Error de envío de mensaje").ToList().ForEach(f => f.Close());
+        Application.Idle += cerrar;
+        await correo.EnviarAsync(Config, rechazo, 10, false);
+        Assert.True(Espera(() => hechos == 60000 && rechazo.Texto.Contains("Falle")), hechos + rechazo.Texto);
+        Thread.Sleep(500);
+        Application.Idle -= cerrar;
+        Assert.Equal(60000, hechos);
+        Assert.DoesNotContain("--Correo Enviado", rechazo.Texto);
     }
 
     [Fact]
@@ -114,7 +134,10 @@ public class EmailerTests
         var smtp = new System.Net.Mail.SmtpClient("localhost", 2525) { Credentials = new NetworkCredential(Usuario, Clave) };
         new Emailer.EmailSender(smtp, Usuario).SendEmail(Para, "J14 simple", "<p>Hola</p>", "cc1@erp.test", "oc1@erp.test", Adjuntos("j14"));
         Entregado("J14 simple", Para, "cc1@erp.test", "oc1@erp.test", tls: false);
-        new Emailer.EmailSender(smtp, Usuario).SendEmail(Para, "J14 ssl", "<p>Hola</p>", CcL, BccL, Adjuntos("j14b"));
+        // No copy or blind copy: null or blank addresses are left out.
+        new Emailer.EmailSender(smtp, Usuario).SendEmail(Para, "J14 sin copia", "<p>Hola</p>", null, " ", Adjuntos("j14c"));
+        Entregado("J14 sin copia", Para, "", "", tls: false);
+        new Emailer.EmailSender(smtp, Usuario).SendEmail(Para, "J14 ssl", "<p>Hola</p>", new[] { "cc1@erp.test", " ", "cc2@erp.test" }, BccL, Adjuntos("j14b"));
         Entregado("J14 ssl", Para, Cc, Bcc);
     }
 
@@ -128,5 +151,8 @@ public class EmailerTests
         var mal = validador.IsValidHost(new ValidadorDeCorreo.Request("ventas@vacio.erp.test"));
         Assert.False(mal.IsValid);
         Assert.Equal("El host vacio.erp.test del correo ventas@vacio.erp.test no existe.", mal.Message);
+        // A host whose server gives no records for ANY (py.erp.test has only MX).
+        var py = validador.IsValidHost(new ValidadorDeCorreo.Request("ventas@py.erp.test"));
+        Assert.True(py.IsValid, py.Message);
     }
 }

@@ -90,8 +90,8 @@ namespace Emailer
                 };
 
                 EmailerMailKit.EmailSender email = new EmailerMailKit.EmailSender(_smtpClient, _configuracionCorreo.CorreoDeEnvio);
-                Action _action = new Action(async () => {
-                    await email.SendEmailAsync(Destinatario, Asunto, Body, CC, BCC, Adjuntos, log,timeout,acuse_de_recibo);
+                Action _action = new Action(() => {
+                    email.SendEmailAsync(Destinatario, Asunto, Body, CC, BCC, Adjuntos, log,timeout,acuse_de_recibo).Wait();
                     if (eliminarAdjuntos)
                     {
                         foreach (var item in Adjuntos)
@@ -127,8 +127,8 @@ namespace Emailer
                 };
 
                 EmailerMailKit.EmailSender email = new EmailerMailKit.EmailSender(_smtpClient, _configuracionCorreo.CorreoDeEnvio);
-                Action _action = new Action(async () => {
-                    await email.SendEmailAsync(Destinatario, Asunto, Body, CC, BCC, Adjuntos, log, timeout, false);
+                Action _action = new Action(() => {
+                    email.SendEmailAsync(Destinatario, Asunto, Body, CC, BCC, Adjuntos, log, timeout, false).Wait();
                     if (eliminarAdjuntos)
                     {
                         foreach (var item in Adjuntos)

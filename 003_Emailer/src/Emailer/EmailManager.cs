@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Threading;
 using System.Threading.Tasks;
 
 namespace Emailer
@@ -12,24 +13,27 @@ namespace Emailer
 
         public static void send_mail(Action envio_correo, bool synchronous)
         {
-            pending_mails_pool.Add(envio_correo);
-
-            if (isRunning == false)
+            lock (pending_mails_pool)
             {
-                isRunning = true;
-                Task t = new Task(correr_tarea);
-                t.Start();
-            }
+                pending_mails_pool.Add(envio_correo);
 
+                if (isRunning == false)
+                {
+                    isRunning = true;
+                    Task t = new Task(correr_tarea);
+                    t.Start();
+                }
+            }
         }
 
         private static void correr_tarea()
         {
-
+            Monitor.Enter(pending_mails_pool);
             isRunning = true;
             while (pending_mails_pool.Count > 0)
             {
                 Action action = pending_mails_pool[0];
+                Monitor.Exit(pending_mails_pool);
                 try
                 {
 
@@ -40,6 +44,7 @@ namespace Emailer
                 catch (Exception ex)
                 {
                 }
+                Monitor.Enter(pending_mails_pool);
                 try
                 {
                     pending_mails_pool.Remove(action);
@@ -50,6 +55,7 @@ namespace Emailer
             }
 
             isRunning = false;
+            Monitor.Exit(pending_mails_pool);
         }
     }
 }

@@ -25,9 +25,15 @@ namespace Emailer
 
             message1.IsBodyHtml = true;
 
-            message1.CC.Add(new MailAddress(cc));
+            if (!string.IsNullOrWhiteSpace(cc))
+            {
+                message1.CC.Add(new MailAddress(cc));
+            }
 
-            message1.Bcc.Add(new MailAddress(bcc));
+            if (!string.IsNullOrWhiteSpace(bcc))
+            {
+                message1.Bcc.Add(new MailAddress(bcc));
+            }
 
             if (attachment.Length > 0)
             {
@@ -37,6 +43,7 @@ namespace Emailer
                 }
             }
             this._smtpClient.Send(message1);
+            message1.Dispose();
         }
 
         public void SendEmail(string emailTo, string subject, string message, string[] cc, string[] bcc, string[] attachment)
@@ -48,7 +55,10 @@ namespace Emailer
             {
                 foreach (var item in cc)
                 {
-                    message1.CC.Add(new MailAddress(item));
+                    if (!string.IsNullOrWhiteSpace(item))
+                    {
+                        message1.CC.Add(new MailAddress(item));
+                    }
                 }
             }
 
@@ -56,7 +66,10 @@ namespace Emailer
             {
                 foreach (var item in bcc)
                 {
-                    message1.Bcc.Add(new MailAddress(item));
+                    if (!string.IsNullOrWhiteSpace(item))
+                    {
+                        message1.Bcc.Add(new MailAddress(item));
+                    }
                 }
             }
 
@@ -71,6 +84,7 @@ namespace Emailer
             _smtpClient.EnableSsl = true;
             System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
             this._smtpClient.Send(message1);
+            message1.Dispose();
         }
     }
 

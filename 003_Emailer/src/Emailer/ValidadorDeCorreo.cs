@@ -17,9 +17,9 @@ namespace Emailer
                 var lookup = new LookupClient(lookupOptions);
 
                 
-                var result = lookup.Query(correo.Host, QueryType.ANY);
+                var result = new[] { QueryType.A, QueryType.AAAA, QueryType.MX }.SelectMany(tipo => lookup.Query(correo.Host, tipo).Answers).ToList();
 
-                var records = result.Answers.Where(record => record.RecordType == DnsClient.Protocol.ResourceRecordType.A || record.RecordType == DnsClient.Protocol.ResourceRecordType.AAAA || record.RecordType == DnsClient.Protocol.ResourceRecordType.MX);
+                var records = result.Where(record => record.RecordType == DnsClient.Protocol.ResourceRecordType.A || record.RecordType == DnsClient.Protocol.ResourceRecordType.AAAA || record.RecordType == DnsClient.Protocol.ResourceRecordType.MX);
                 var r = new Response();
                 r.IsValid = records.Any();
                 r.Email = correo.Email;
