@@ -448,7 +448,7 @@ namespace EmailerMailKit
                     {
                         log.Register("--Falle acá, motivos de fallo de envio, " + ex.ToString(), 2);
                         System.Windows.Forms.MessageBox.Show("Ha ocurrido un inconveniente en el proceso de envío de correo. Detalles \n" + ex.Message, "Error de envío de mensaje", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning);
-                        throw;
+                        return;
                     }
 
 
