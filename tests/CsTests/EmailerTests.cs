@@ -109,10 +109,12 @@ public class EmailerTests
         EventHandler cerrar = (s, e) => Application.OpenForms.Cast<Form>().Where(f => !f.InvokeRequired && f.Text == "Error de envío de mensaje").ToList().ForEach(f => f.Close());
         Application.Idle += cerrar;
         await correo.EnviarAsync(Config, rechazo, 10, false);
-        Assert.True(Espera(() => hechos == 60000 && rechazo.Texto.Contains("Falle")), hechos + rechazo.Texto);
-        Thread.Sleep(500);
+        bool cerrado = false;  // the queue reaches this once the refused mail's message box is closed
+        EmailManager.send_mail(() => cerrado = true, false);
+        Assert.True(Espera(() => cerrado), hechos + rechazo.Texto);
         Application.Idle -= cerrar;
         Assert.Equal(60000, hechos);
+        Assert.Contains("Falle", rechazo.Texto);
         Assert.DoesNotContain("--Correo Enviado", rechazo.Texto);
     }
 
