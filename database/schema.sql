@@ -1,4 +1,5 @@
--- Tables and columns the parts' SQL names (001, 002, 004, 005, 006, 007_Funcion, SentAuditoria),
+-- Tables and columns the parts' SQL names (SentCierreCaja, SentCierreCajaAutomatico, SentTipoEgreso,
+-- SentTipoComprobante, SentCobroFacturas, Funcion, SentAuditoria),
 -- nothing else. Codes NUMERIC(9) (NUMERIC(18) where the SQL declares its variables so), amounts,
 -- rates and quantities NUMERIC(18,5), flags NUMERIC(1), CHAR where the code RTRIMs the value.
 CREATE TABLE AJUSTE (CODAJUSTE NUMERIC(9), NUMAJUSTE CHAR(20), CODCOMPROBANTE NUMERIC(18), CODSUCURSAL NUMERIC(9),

@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Mail and DNS stand-ins for 003_Emailer's tests (not real servers). Run by test.sh inside its private
+# Mail and DNS stand-ins for Emailer's tests (not real servers). Run by test.sh inside its private
 # network and mount namespace, never on the machine itself: makes a certificate for localhost/127.0.0.1,
 # trusts it in this namespace only (system bundle and Mono's store, bind-mounted copies), points
 # /etc/resolv.conf at dnsmasq serving a small zone (py.erp.test authoritatively, so ANY gets no records

@@ -1,4 +1,4 @@
-// SMTP stand-in (not a real mail server) for 003_Emailer's tests, on the SmtpServer package: listens on
+// SMTP stand-in (not a real mail server) for Emailer's tests, on the SmtpServer package: listens on
 // 127.0.0.1 at the given ports, offers STARTTLS with the given certificate, takes mail only after AUTH
 // with the given user and password, refuses recipients outside erp.test (550, as a server that relays
 // for no other domain), and writes each message as an .eml file into the folder, headed by

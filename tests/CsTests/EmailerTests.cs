@@ -1,4 +1,4 @@
-// Jobs 10-15 (003_Emailer) against the SMTP and DNS stand-ins that stubs/start-mail.sh starts inside test.sh's namespace.
+// Jobs 10-15 (Emailer) against the SMTP and DNS stand-ins that stubs/start-mail.sh starts inside test.sh's namespace.
 using System;
 using System.IO;
 using System.Linq;

@@ -1,4 +1,4 @@
-// Job 18 (005_SentTipoComprobante) against the SQL Server stand-in, company 501.
+// Job 18 (SentTipoComprobante) against the SQL Server stand-in, company 501.
 using System;
 using System.Data;
 using System.Linq;

@@ -1,4 +1,4 @@
-// Jobs 16-17 (004_SentTipoEgreso) against the SQL Server stand-in, company 401.
+// Jobs 16-17 (SentTipoEgreso) against the SQL Server stand-in, company 401.
 using System;
 using System.Data;
 using System.Linq;

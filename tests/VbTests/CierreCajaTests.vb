@@ -1,4 +1,4 @@
-' Jobs 1 to 9 of 001_SentCierreCaja (part 1, CODEMPRESA 101) and 002_SentCierreCajaAutomatico (part 2,
+' Jobs 1 to 9 of SentCierreCaja (part 1, CODEMPRESA 101) and SentCierreCajaAutomatico (part 2,
 ' CODEMPRESA 102). Where both parts have the job, one Theory runs it on both through late binding.
 ' Registers 1<p>1 to 1<p>8, currencies 1<p>1 (GS) and 1<p>2 (USD); payment methods 101/102 and
 ' expense types 101 (PRIORIDAD 1)/102 are shared.

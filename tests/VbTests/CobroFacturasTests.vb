@@ -1,4 +1,4 @@
-' Jobs 19-22 (006_SentCobroFacturas) against the SQL Server stand-in, company 601; amounts typed as in es-PY.
+' Jobs 19-22 (SentCobroFacturas) against the SQL Server stand-in, company 601; amounts typed as in es-PY.
 Imports SentCobroFacturas
 
 ' Run alone, after the parallel classes: a failing payment shows a dialog, other classes answer theirs, and Insertar

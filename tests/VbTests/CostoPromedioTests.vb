@@ -1,4 +1,4 @@
-' Jobs 33 and 34 of 007_Funcion (average-cost recalculation, stock between dates) against the SQL Server stand-in,
+' Jobs 33 and 34 of Funcion (average-cost recalculation, stock between dates) against the SQL Server stand-in,
 ' on company 710's rows: product 711 (A) bought, sold, adjusted, returned, transferred and used by a production order
 ' that makes product 712 (B), which is then transferred and derived, over two branches 711 and 712; company 720's
 ' products 721 (C, in US$) and 722 (E), whose earlier costs are only in 2007 adjustments, bought and made in 2024.

@@ -1,4 +1,4 @@
-' Jobs 23 to 31 of 007_Funcion (Funcion.Funcion) against the SQL Server stand-in, on company 790's rows.
+' Jobs 23 to 31 of Funcion (Funcion.Funcion) against the SQL Server stand-in, on company 790's rows.
 Imports System.Data.SqlClient
 Imports System.Windows.Forms
 Imports Funcion
