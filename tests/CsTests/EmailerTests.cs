@@ -50,7 +50,7 @@ public class EmailerTests
     }
 
     [Fact]
-    public void Job10_EnviarConLog()
+    public void EnviarConLog()
     {
         var adjuntos = Adjuntos("j10");
         var log = "";
@@ -64,7 +64,7 @@ public class EmailerTests
     }
 
     [Fact]
-    public void Job11_EnviarSinLog()
+    public void EnviarSinLog()
     {
         var adjuntos = Adjuntos("j11");
         Nuevo("J11", adjuntos).Enviar(Config, false);
@@ -73,7 +73,7 @@ public class EmailerTests
     }
 
     [Fact]
-    public async Task Job12_EnviarAsync()
+    public async Task EnviarAsync()
     {
         var log = new LogLento();
         var adjuntos = Adjuntos("j12");
@@ -119,7 +119,7 @@ public class EmailerTests
     }
 
     [Fact]
-    public async Task Job13_MailKitEmailSender()
+    public async Task MailKitEmailSender()
     {
         var envio = new EmailerMailKit.EmailSender(new System.Net.Mail.SmtpClient("localhost", 2525) { Credentials = new NetworkCredential(Usuario, Clave) }, Usuario);
         envio.SendEmail("ana@erp.test", "J13 puerto", "<p>Hola</p>", Cc, Bcc, Adjuntos("j13"));
@@ -131,7 +131,7 @@ public class EmailerTests
     }
 
     [Fact]
-    public void Job14_NetMailEmailSender()
+    public void NetMailEmailSender()
     {
         var smtp = new System.Net.Mail.SmtpClient("localhost", 2525) { Credentials = new NetworkCredential(Usuario, Clave) };
         new Emailer.EmailSender(smtp, Usuario).SendEmail(Para, "J14 simple", "<p>Hola</p>", "cc1@erp.test", "oc1@erp.test", Adjuntos("j14"));
@@ -144,7 +144,7 @@ public class EmailerTests
     }
 
     [Fact]
-    public void Job15_IsValidHost()
+    public void IsValidHost()
     {
         var validador = new ValidadorDeCorreo();
         var bien = validador.IsValidHost(new ValidadorDeCorreo.Request("ventas@erp.test"));

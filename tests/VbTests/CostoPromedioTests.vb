@@ -71,7 +71,7 @@ Public Class CostoPromedioTests
     End Function
 
     <Fact>
-    Public Sub Job33_RecalculoCostoPromedio()
+    Public Sub RecalculoCostoPromedio()
         For Each cultura In {"es-PY", "en-GB"}  ' then the same under a culture whose decimal separator is a point
             EnCultura(cultura, Sub() SinDialogos(
                 Sub()
@@ -116,7 +116,7 @@ Public Class CostoPromedioTests
     End Sub
 
     <Fact>
-    Public Sub Job34_StockEntreFechas()
+    Public Sub StockEntreFechas()
         SinDialogos(
             Sub()
                 ' A: +10 +10 -5 -2 +7 +1 -4 -3; the annulled sale counts nothing, nor the transfer overall

@@ -47,7 +47,7 @@ Public Class FuncionTests
     End Function
 
     <Fact>
-    Public Sub Job23_GenericLookUps()
+    Public Sub GenericLookUps()
         Assert.Equal("2", f.ExecuteScalar("SELECT COUNT(*) FROM SUCURSAL WHERE CODEMPRESA = 790"))
         Assert.Equal("CAACUPE 790", Funcion.Funcion.ExecuteScalar2("SELECT RTRIM(DESSUCURSAL) FROM SUCURSAL WHERE CODSUCURSAL = 792"))
         Assert.Equal("", f.ExecuteScalar("SELECT NOEXISTE FROM SUCURSAL"))
@@ -74,7 +74,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job24_SearchLists()
+    Public Sub SearchLists()
         Assert.Equal({"792", "791"}, Col(f.Buscar("CODSUCURSAL", "NUMSUCURSAL", "DESSUCURSAL", "SUCURSAL", "790", 1), "Codigo"))
         Assert.Equal({"BENITEZ", "GOMEZ", "ZARZA"}, Col(f.ConBuscar("CODPROVEEDOR", "APELLIDO", "PROVEEDOR WHERE CODEMPRESA = 790", 1), "Descripcion"))
         Assert.Equal({"CAJA", "TOTAL ACTIVO"}, Col(f.BuscarCuenta("790", 1), "DesCuenta"))
@@ -96,7 +96,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job25_InsertarAndEjecutarScript()
+    Public Sub InsertarAndEjecutarScript()
         Assert.True(f.Insertar("INSERT INTO EMPRESA (CODEMPRESA, NOMFANTASIA) VALUES (798, 'INSERTADA')"))
         Assert.Equal("INSERTADA", CStr(Scalar("SELECT NOMFANTASIA FROM EMPRESA WHERE CODEMPRESA = 798")).Trim)
         ' also where the machine writes dates another way
@@ -124,7 +124,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job26_CompanyData()
+    Public Sub CompanyData()
         Assert.Equal("FUNCION 790", f.Empresa().Tables(0).Select("CODIGO = 790")(0)("NOMBRE"))
         Assert.Equal({"001 MATRIZ 790", "002 CAACUPE 790"}, Col(f.Sucursal(790).Tables(0), "Nombre"))
         Dim pred = f.Predeterminado("CODMONEDA", "NUMMONEDA", "DESMONEDA", "MONEDA", 790).Tables(0)
@@ -148,7 +148,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job27_PricesInAnotherCurrency()
+    Public Sub PricesInAnotherCurrency()
         ' 1 US$ = 7400 Gs (the latest sale rate)
         Assert.Equal(77700D, f.calcular_precio("10.5", 792, 791, "790"))
         Assert.Equal(10.5D, f.calcular_precio("77700", 791, 792, "790"))
@@ -158,7 +158,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job28_PeriodsAndDates()
+    Public Sub PeriodsAndDates()
         Assert.Equal(#1/1/2024#, CDate(f.Periodo_Fecha_Inicio(790)))
         Assert.Equal(#12/31/2024#, CDate(f.Periodo_Fecha_Fin(790)))
         Assert.True(f.FechaEnPeriodo("15/06/2024", 790))
@@ -173,7 +173,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job29_LogIn()
+    Public Sub LogIn()
         Using r = f.usuario("ANA", "clave790", 790)
             Assert.True(r.Read())
             Assert.Equal({"791", "ANA", "3"}, {r("codigo"), r("usuario"), r("nivel")}.Select(Function(o) CStr(o)))
@@ -185,7 +185,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job30_SystemsAndModules()
+    Public Sub SystemsAndModules()
         Dim n = CLng(f.Cantidad_De_Registros_Sin_Empresa("CODSISTEMAS"))
         Assert.False(f.SistemasExiste("CONTABILIDAD 790", 790))
         Assert.True(f.InsertarSistemas(1, 790, "07", "CONTABILIDAD 790"))
@@ -206,7 +206,7 @@ Public Class FuncionTests
     End Sub
 
     <Fact>
-    Public Sub Job31_FormHelpers()
+    Public Sub FormHelpers()
         Dim grabar As New Button With {.Text = "&Grabar"}, cod As New TextBox With {.Text = "002"}, sig As New TextBox, lbl As New Label
         Assert.Equal("Código Existe..!!!", f.crear_validated_codigo(grabar, cod, sig, "CODSUCURSAL", "SUCURSAL", "NUMSUCURSAL", "790"))
         Assert.Equal("", cod.Text)
