@@ -21,35 +21,35 @@ namespace Emailer
         public void SendEmail(string emailTo, string subject, string message, string cc, string bcc, string[] attachment)
         {
             System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
-            MailMessage message1 = new MailMessage(this._emailFrom, emailTo, subject, message);
+            MailMessage mailMessage = new MailMessage(this._emailFrom, emailTo, subject, message);
 
-            message1.IsBodyHtml = true;
+            mailMessage.IsBodyHtml = true;
 
             if (!string.IsNullOrWhiteSpace(cc))
             {
-                message1.CC.Add(new MailAddress(cc));
+                mailMessage.CC.Add(new MailAddress(cc));
             }
 
             if (!string.IsNullOrWhiteSpace(bcc))
             {
-                message1.Bcc.Add(new MailAddress(bcc));
+                mailMessage.Bcc.Add(new MailAddress(bcc));
             }
 
             if (attachment.Length > 0)
             {
                 foreach (var att in attachment)
                 {
-                    message1.Attachments.Add(new Attachment(att));
+                    mailMessage.Attachments.Add(new Attachment(att));
                 }
             }
-            this._smtpClient.Send(message1);
-            message1.Dispose();
+            this._smtpClient.Send(mailMessage);
+            mailMessage.Dispose();
         }
 
         public void SendEmail(string emailTo, string subject, string message, string[] cc, string[] bcc, string[] attachment)
         {
-            MailMessage message1 = new MailMessage(this._emailFrom, emailTo, subject, message);
-            message1.IsBodyHtml = true;
+            MailMessage mailMessage = new MailMessage(this._emailFrom, emailTo, subject, message);
+            mailMessage.IsBodyHtml = true;
 
             if (cc.Length > 0)
             {
@@ -57,7 +57,7 @@ namespace Emailer
                 {
                     if (!string.IsNullOrWhiteSpace(item))
                     {
-                        message1.CC.Add(new MailAddress(item));
+                        mailMessage.CC.Add(new MailAddress(item));
                     }
                 }
             }
@@ -68,7 +68,7 @@ namespace Emailer
                 {
                     if (!string.IsNullOrWhiteSpace(item))
                     {
-                        message1.Bcc.Add(new MailAddress(item));
+                        mailMessage.Bcc.Add(new MailAddress(item));
                     }
                 }
             }
@@ -77,14 +77,14 @@ namespace Emailer
             {
                 foreach (var att in attachment)
                 {
-                    message1.Attachments.Add(new Attachment(att));
+                    mailMessage.Attachments.Add(new Attachment(att));
                 }
             }
 
             _smtpClient.EnableSsl = true;
             System.Net.ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12;
-            this._smtpClient.Send(message1);
-            message1.Dispose();
+            this._smtpClient.Send(mailMessage);
+            mailMessage.Dispose();
         }
     }
 
