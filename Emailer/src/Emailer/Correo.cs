@@ -59,8 +59,8 @@ namespace Emailer
                     };
 
                 EmailerMailKit.EmailSender email = new EmailerMailKit.EmailSender(_smtpClient, _configuracionCorreo.CorreoDeEnvio);
-                string log2 = "";
-                email.SendEmail(Destinatario, Asunto, Body, CC, BCC, Adjuntos, ref log2);
+                string log = "";
+                email.SendEmail(Destinatario, Asunto, Body, CC, BCC, Adjuntos, ref log);
                 if (eliminarAdjuntos)
                 {
                     foreach (var item in Adjuntos)
