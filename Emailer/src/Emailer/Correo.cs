@@ -36,7 +36,7 @@ namespace Emailer
                         {
                             File.Delete(item);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
 
                             log += "No se pude eliminar el archivo adjunto \n";
@@ -69,7 +69,7 @@ namespace Emailer
                         {
                             File.Delete(item);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
@@ -100,7 +100,7 @@ namespace Emailer
                             {
                                 File.Delete(item);
                             }
-                            catch (Exception ex)
+                            catch (Exception)
                             {
 
                             }
@@ -137,7 +137,7 @@ namespace Emailer
                             {
                                 File.Delete(item);
                             }
-                            catch (Exception ex)
+                            catch (Exception)
                             {
 
                             }

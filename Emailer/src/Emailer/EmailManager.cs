@@ -41,7 +41,7 @@ namespace Emailer
 
                     _send_message.Wait();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
                 Monitor.Enter(pending_mails_pool);
