@@ -37,9 +37,7 @@ namespace Emailer
                 try
                 {
 
-                    Task _send_message = Task.Run(action);
-
-                    _send_message.Wait();
+                    Task.Run(action).Wait();
                 }
                 catch (Exception)
                 {
