@@ -276,9 +276,9 @@ namespace EmailerMailKit
             {
                 try
                 {
-                    foreach (var dir in attachment)
+                    foreach (var att in attachment)
                     {
-                        builder.Attachments.Add(dir);
+                        builder.Attachments.Add(att);
                     }
                 }
                 catch (Exception ex)
@@ -397,9 +397,9 @@ namespace EmailerMailKit
                 {
                     try
                     {
-                        foreach (var dir in attachment)
+                        foreach (var att in attachment)
                         {
-                            builder.Attachments.Add(dir);
+                            builder.Attachments.Add(att);
                         }
                     }
                     catch (Exception ex)
