@@ -30,7 +30,6 @@ namespace SentTipoEgreso
 		
 		public bool Insertar(string NumTipoEgreso, string DesTipoEgreso, string codPlanCuenta, string prioridad, long CodigoUsuario, long CodigoEmpresa)
 		{
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			SqlCommand cmd = cnn.CreateCommand();
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarTipoEgreso");
@@ -85,7 +84,6 @@ namespace SentTipoEgreso
 		public bool Eliminar(long CODTIPOEGRESO, long codUsuario, long codEmpresa)
 		{
 			SqlCommand cmd = new SqlCommand();
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarTipoEgreso");
 			cmd.Connection = cnn;
@@ -125,7 +123,6 @@ namespace SentTipoEgreso
 		public bool	Modificar(string NumTipoEgreso, string DesTipoEgreso, string codPlanCuenta, string prioridad, long CodigoEmpresa, long CodigoUsuario)
 		{
 			SqlCommand cmd = new SqlCommand();
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarTipoEgreso");
 			cmd.Connection = cnn;
@@ -173,9 +170,7 @@ namespace SentTipoEgreso
 		
 		public DataSet DsRecorrerCodigo(long Codigo_De_Empresa)
 		{
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
-			da = new SqlDataAdapter();
 			sql = "";
 			sql = " SELECT \r\n CODTIPOEGRESO \r\n FROM TIPOEGRESO \r\n WHERE CODEMPRESA = " + Conversions.ToString(Codigo_De_Empresa) + " \r\n ORDER BY CODTIPOEGRESO ";
 			da = new SqlDataAdapter(sql, cnn);
@@ -192,9 +187,7 @@ namespace SentTipoEgreso
 		}
 		public DataSet DsRecorrerDescripcion(long CodigoTipoEgreso, long CODEMPRESA)
 		{
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
-			da = new SqlDataAdapter();
 			sql = "";
 			sql = " SELECT \r\n RTRIM(T.NUMTIPOEGRESO) AS NUMTIPOEGRESO, RTRIM(T.DESTIPOEGRESO) AS DESTIPOEGRESO, \r\n ISNULL(T.CODPLANCUENTA, 0) AS CODPLANCUENTA, \r\n ISNULL(RTRIM(CAST((SELECT PLA.NUMPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + Conversions.ToString(CODEMPRESA) + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),\'\')  AS NUMPLANCUENTA, \r\n ISNULL(RTRIM(CAST((SELECT PLA.DESPLANCUENTA FROM PLANCUENTAS PLA WHERE PLA.CODEMPRESA = " + Conversions.ToString(CODEMPRESA) + " AND T.CODPLANCUENTA = PLA.CODPLANCUENTA) AS VARCHAR(40))),\'\')  AS DESPLANCUENTA, \r\n RTRIM(T.PRIORIDAD) AS PRIORIDAD \r\n FROM TIPOEGRESO T \r\n WHERE  T.CODTIPOEGRESO = " + Conversions.ToString(CodigoTipoEgreso) + " ";
 			da = new SqlDataAdapter(sql, cnn);
@@ -213,9 +206,7 @@ namespace SentTipoEgreso
 		
 		public DataSet DsRecorrerCodigoPuntoCobranza(long Codigo_De_Empresa)
 		{
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
-			da = new SqlDataAdapter();
 			sql = "";
 			sql = " SELECT \r\n CODPUNTOCOBRANZA \r\n FROM PUNTOCOBRANZA \r\n WHERE CODEMPRESA = " + Conversions.ToString(Codigo_De_Empresa) + " \r\n ORDER BY CODPUNTOCOBRANZA ";
 			da = new SqlDataAdapter(sql, cnn);
@@ -234,9 +225,7 @@ namespace SentTipoEgreso
 		
 		public DataSet	DsRecorrerDescripcionPuntoCobranza(long codPuntoCobranza, long codEmpresa)
 		{
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
-			da = new SqlDataAdapter();
 			sql = "";
 			sql = " SELECT \r\n PC.CODPUNTOCOBRANZA AS CODPUNTOCOBRANZA, \r\n RTRIM(PC.NUMPUNTOCOBRANZA) AS NUMPUNTOCOBRANZA, \r\n RTRIM(PC.DESPUNTOCOBRANZA) AS DESPUNTOCOBRANZA, \r\n RTRIM(ISNULL(PC.DIRECCION,\'\')) AS DIRECCION, \r\n RTRIM(ISNULL(PC.TELEFONO,\'\')) AS TELEFONO \r\n FROM PUNTOCOBRANZA PC \r\n WHERE PC.CODPUNTOCOBRANZA = " + Conversions.ToString(codPuntoCobranza) + " ";
 			da = new SqlDataAdapter(sql, cnn);
@@ -255,7 +244,6 @@ namespace SentTipoEgreso
 		
 		public bool InsertarPuntoCobranza(string numPuntoCobranza, string desPuntoCobranza, string direccion, string telefono, long codigoUsuario, long codigoEmpresa)
 		{
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			SqlCommand cmd = cnn.CreateCommand();
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "InsertarPuntoCobranza");
@@ -307,7 +295,6 @@ namespace SentTipoEgreso
 		public bool	ModificarPuntoCobranza(string numPuntoCobranza, string desPuntoCobranza, string direccion, string telefono, long codigoUsuario, long codigoEmpresa)
 		{
 			SqlCommand cmd = new SqlCommand();
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ModificarPuntoCobranza");
 			cmd.Connection = cnn;
@@ -356,7 +343,6 @@ namespace SentTipoEgreso
 		public bool EliminarPuntoCobranza(long codPuntoCobranza, long codUsuario, long codEmpresa)
 		{
 			SqlCommand cmd = new SqlCommand();
-			cnn = new SqlConnection();
 			cnn = ser.Abrir();
 			myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarPuntoCobranza");
 			cmd.Connection = cnn;
