@@ -17,7 +17,6 @@ namespace SentTipoComprobante {
         string sql;
         DataTable dtCodigo;
         DataTable dtDescripcion;
-        SqlDataReader dr;
         SqlDataAdapter da;
 
         #endregion

@@ -12,9 +12,7 @@ namespace SentTipoEgreso
 		 BD.ABD ser;
 		 Funcion.Funcion sentFuncion;
 		 SentAuditoria.Auditoria auditoria;
-		 SqlCommand cmd;
 		 DataSet ds;
-		 SqlDataReader dr;
 		 SqlDataAdapter da;
 		 SqlConnection cnn;
 		 SqlTransaction myTrans;
