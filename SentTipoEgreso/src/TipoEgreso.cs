@@ -63,7 +63,7 @@ namespace SentTipoEgreso
 				{
 					myTrans.Rollback("InsertarTipoEgreso");
 				}
-				 catch (SqlException ex2)
+				 catch (SqlException)
 				{
 					if (myTrans.Connection != null)
 						return false;
@@ -98,13 +98,13 @@ namespace SentTipoEgreso
 				myTrans.Commit();
 				return true;
 			}
-			 catch (Exception ex)
+			 catch (Exception)
 			{
 				try
 				{
 					myTrans.Rollback("EliminarTipoEgreso");
 				}
-				 catch (SqlException ex2)
+				 catch (SqlException)
 				{
 					if (myTrans.Connection != null)
 						return false;
@@ -146,13 +146,13 @@ namespace SentTipoEgreso
 				myTrans.Commit();
 				return true;
 			}
-			 catch (Exception ex)
+			 catch (Exception)
 			{
 				try
 				{
 					myTrans.Rollback("ModificarTipoEgreso");
 				}
-				 catch (SqlException ex2)
+				 catch (SqlException)
 				{
 					if (myTrans.Connection != null)
 						return false;
@@ -276,7 +276,7 @@ namespace SentTipoEgreso
 				{
 					myTrans.Rollback("InsertarPuntoCobranza");
 				}
-				 catch (SqlException ex2)
+				 catch (SqlException)
 				{
 					if (myTrans.Connection != null)
 						return false;
@@ -317,13 +317,13 @@ namespace SentTipoEgreso
 				myTrans.Commit();
 				return true;
 			}
-			 catch (Exception ex)
+			 catch (Exception)
 			{
 				try
 				{
 					myTrans.Rollback("ModificarPuntoCobranza");
 				}
-				 catch (SqlException ex2)
+				 catch (SqlException)
 				{
 					if (myTrans.Connection != null)
 						return false;
@@ -357,13 +357,13 @@ namespace SentTipoEgreso
 				myTrans.Commit();
 				return true;
 			}
-			 catch (Exception ex)
+			 catch (Exception)
 			{
 				try
 				{
 					myTrans.Rollback("EliminarPuntoCobranza");
 				}
-				 catch (SqlException ex2)
+				 catch (SqlException)
 				{
 					if (myTrans.Connection != null)
 						return false;
