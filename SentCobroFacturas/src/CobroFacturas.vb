@@ -34,7 +34,6 @@ Public Class CobroFacturas
         Dim i, linea As Integer
         Dim dtrow As DataRow
         Dim codigoIngreso, codNotaCredito As Long
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         ' The new key is read on the open connection before the transaction starts. The header row
         ' and every child row below use it.
@@ -299,7 +298,6 @@ Public Class CobroFacturas
     ''' </summary>
     Public Function Eliminar(ByVal codIngreso As Long, ByVal dtfacturascobradas As DataTable, ByVal dtformacobro As DataTable, ByVal codmoneda As String, ByVal cotizacion1 As String, ByVal cotizacion2 As String, ByVal Numcaja As String, ByVal fechaingreso As String, ByVal codsucursal As String, ByVal codusuario As String, ByVal codempresa As String) As Boolean
         Dim cmd As New SqlClient.SqlCommand
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarIngreso")
         cmd.Connection = cnn
@@ -374,9 +372,7 @@ Public Class CobroFacturas
 #Region "CargarGrilla"
 
     Public Function DsRecorrerCodigo(ByVal numcaja As Long, ByVal codEmpresa As Long) As DataSet
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
-        da = New SqlClient.SqlDataAdapter
         ' TIPOINGRESO 0 is the value Insertar writes, so only payments made by this class are
         ' listed.
         sql = "" : sql = " SELECT 
@@ -395,9 +391,7 @@ Public Class CobroFacturas
         Return ds
     End Function
     Public Function DsRecorrerDescripcion(ByVal CodigoIngreso As Long, ByVal codEmpresa As Long) As DataSet
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
-        da = New SqlClient.SqlDataAdapter
         ' Dates come back as dd/mm/yyyy text. Missing quotes, collector and planilla default to 0
         ' or "", and the left join keeps payments whose collector no longer exists.
         sql = "" : sql = " SELECT 
@@ -438,7 +432,6 @@ Public Class CobroFacturas
         " INNER JOIN TIPOCOMPROBANTE TC ON V.CODCOMPROBANTE = TC.CODCOMPROBANTE" &
         " WHERE FC.CODINGRESO = " & CodigoIngreso & ""
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
@@ -470,7 +463,6 @@ Public Class CobroFacturas
  WHERE FC.CODINGRESO = " & CodigoIngreso & " 
  ORDER BY CODFORMACOBRO "
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
@@ -489,7 +481,6 @@ Public Class CobroFacturas
         ' formatted as dd/mm/yyyy (style 103).
         sql = "" : sql = "SELECT C.CODFORMACOBRO AS CODFORMACOBRO, C.CODBANCO AS CODBANCO, RTRIM(B.NUMBANCO) AS NUMBANCO, RTRIM(B.DESBANCO)AS DESBANCO, RTRIM(C.NUMCHEQUE) AS NUMCHEQUE, C.CODESTADO AS CODESTADO, RTRIM(C.LIBRADOR) AS LIBRADOR,CONVERT(VARCHAR(10), C.FECHAVCTO, 103) AS VENCIMIENTO FROM CAJACHEQUESRECIBIDOS C INNER JOIN BANCO B ON C.CODBANCO = B.CODBANCO WHERE C.CODINGRESO = " & CodigoIngreso & " ORDER BY CODFORMACOBRO"
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
@@ -507,7 +498,6 @@ Public Class CobroFacturas
         ' The inner join to TIPOTARJETA drops any card whose type is not found.
         sql = "" : sql = "SELECT CT.CODFORMACOBRO AS CODFORMACOBRO, CT.CODTARJETA AS CODTARJETA, RTRIM(T.DESTARJETA) AS DESTARJETA, RTRIM(CT.NUMTARJETA) AS NUMTARJETA FROM CAJATARJETAS CT INNER JOIN TIPOTARJETA T ON CT.CODTARJETA = T.CODTARJETA WHERE CT.CODINGRESO = " & CodigoIngreso & " ORDER BY CODFORMACOBRO"
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
@@ -524,7 +514,6 @@ Public Class CobroFacturas
         Dim cmd As New SqlClient.SqlCommand
         sql = "" : sql = "SELECT NC.CODFORMACOBRO, NC.NUMNOTACREDITO FROM CAJANOTACREDITO NC WHERE CODINGRESO = " & CodigoIngreso & " ORDER BY CODFORMACOBRO"
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
@@ -544,7 +533,6 @@ Public Class CobroFacturas
         sql = "" : sql = "SELECT RTRIM(M.DESMONEDA) AS DESMONEDA, ISNULL(C.FACTORCOBRO, 0) AS FACTORCOBRO, ISNULL(C.FACTORVENTA, 0) AS FACTORVENTA, ISNULL(CONVERT(VARCHAR(10), C.FECHAMOVIMIENTO, 103), '') AS FECHA FROM MONEDA M, COTIZACION C WHERE(M.CODMONEDA = C.CODMONEDA) AND M.CODEMPRESA = " & codigo_empresa & " AND C.FECHAMOVIMIENTO = (SELECT MAX(CO.FECHAMOVIMIENTO) FROM COTIZACION CO WHERE CO.CODMONEDA = M.CODMONEDA)"
 
         Try
-            cnn = New SqlClient.SqlConnection
             cnn = ser.Abrir
             cmd.Connection = cnn
             cmd.CommandText = sql
@@ -561,7 +549,6 @@ Public Class CobroFacturas
     ''' </summary>
     Public Function ActualizaCobrador(ByVal codIngreso As Long, ByVal codcobrador As Long) As Boolean
         Dim cmd As New SqlClient.SqlCommand
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ActualizaCobrador")
         cmd.Connection = cnn
