@@ -11,14 +11,9 @@ Public Class CobroFacturas
     Dim max As New Funcion.Funcion
     Dim sql As String
     Dim myTrans As SqlClient.SqlTransaction
-    Dim cmd As SqlClient.SqlCommand
     Dim ds As DataSet
-    Dim dr As SqlClient.SqlDataReader
     Dim da As SqlClient.SqlDataAdapter
     Dim cnn As SqlClient.SqlConnection
-    Dim strFecha As String
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
-    Dim fecha, b As DateTime
     Dim strCotizacion1, strCotizacion2, strImporte As String
 #End Region 'Variables
 
