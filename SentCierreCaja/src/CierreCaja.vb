@@ -177,7 +177,7 @@ Public Class CierreCaja
         cmd.Connection = cnn
         cmd.Transaction = myTrans
         Dim detalle As String = ""
-        Dim aa As String
+        Dim detalleCaja As String
         Try
             sql = ""
             sql = "DECLARE @ULTIMAFECHA AS DATETIME " &
@@ -242,7 +242,7 @@ Public Class CierreCaja
                 cmd.ExecuteNonQuery()
             Next
             cmd.Parameters.Clear()
-            aa = "Cajero :  " & sentFuncion.Descripcion_Tabla("DESCOBRADOR",
+            detalleCaja = "Cajero :  " & sentFuncion.Descripcion_Tabla("DESCOBRADOR",
                                                                 "COBRADOR",
                                                                 "CODCOBRADOR",
                                                                 codCobrador,
@@ -266,7 +266,7 @@ Public Class CierreCaja
                                          cotizacion2,
                                          fechaCierre,
                                          "",
-                                         aa & " Apertura: " & codApertura,
+                                         detalleCaja & " Apertura: " & codApertura,
                                          importe,
                                          dtSaldo.Rows.Count,
                                          1, 0, 0, codUsuario, codEmpresa, cmd)
