@@ -245,7 +245,7 @@ Public Class CierreCajaAutomatico
     'Verificar cierre
     Public Function VerificarCierre(ByVal numCaja As Long, ByVal codEmpresa As Long, ByVal fechaCierre As String, ByVal forma As String) As Boolean
 
-        Dim da As SqlDataReader
+        Dim dr As SqlDataReader
         Dim comando As New SqlCommand
         sql = ""
         sql = "SELECT C.NUMCIERRE FROM CAJACIERRE C " & _
@@ -263,8 +263,8 @@ Public Class CierreCajaAutomatico
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
-            da = comando.ExecuteReader
-            If da.HasRows Then
+            dr = comando.ExecuteReader
+            If dr.HasRows Then
                 Return True
             Else
                 Return False
@@ -273,8 +273,8 @@ Public Class CierreCajaAutomatico
             MsgBox(ex.ToString)
             Return False
         Finally
-            If da IsNot Nothing Then
-                da.Close()
+            If dr IsNot Nothing Then
+                dr.Close()
             End If
             ser.Cerrar(cnn)
         End Try
@@ -285,7 +285,7 @@ Public Class CierreCajaAutomatico
     'Verificar cierre
     Public Function VerificarCierreAPERTURA(ByVal numCaja As Long, ByVal codEmpresa As Long, ByVal fechaCierre As String, ByVal forma As String, numApertura As Integer) As Boolean
 
-        Dim da As SqlDataReader
+        Dim dr As SqlDataReader
         Dim comando As New SqlCommand
         sql = ""
         sql = "SELECT C.NUMCIERRE FROM CAJACIERRE C " & _
@@ -297,8 +297,8 @@ Public Class CierreCajaAutomatico
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
-            da = comando.ExecuteReader
-            If da.HasRows Then
+            dr = comando.ExecuteReader
+            If dr.HasRows Then
                 Return True
             Else
                 Return False
