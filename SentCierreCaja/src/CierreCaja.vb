@@ -28,7 +28,6 @@ Public Class CierreCaja
     Public Function RealizarCierre(numCaja As Long, codCobrador As Long, codUsuario As Long, codEmpresa As Long, fechaCierre As String, dtSaldo As DataTable, codsucursal As Long) As Boolean
         Dim cmd As New SqlClient.SqlCommand
         Dim numCierreCaja As Long
-        cnn = New SqlConnection
         cnn = ser.Abrir
         ' A result of 0 is taken as no closings yet, so numbering starts at 1.
         numCierreCaja = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
@@ -166,7 +165,6 @@ Public Class CierreCaja
     Public Function RealizarCierreAPERTURA(numCaja As Long, codCobrador As Long, codUsuario As Long, codEmpresa As Long, fechaCierre As String, dtSaldo As DataTable, codsucursal As Long, codApertura As Long) As Boolean
         Dim cmd As New SqlClient.SqlCommand
         Dim numCierreCaja As Long
-        cnn = New SqlConnection
         cnn = ser.Abrir
         numCierreCaja = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
         If numCierreCaja = 0 Then
@@ -398,7 +396,6 @@ Public Class CierreCaja
     End Function
     Public Function EliminarCierre(numCaja As Long, fecha As String, codSucursal As Long, codUsuario As Long, codEmpresa As Long) As Boolean
         Dim cmd As New SqlClient.SqlCommand
-        cnn = New SqlConnection
         cnn = ser.Abrir
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarCierreCaja")
         cmd.Connection = cnn

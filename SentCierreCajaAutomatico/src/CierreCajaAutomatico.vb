@@ -36,7 +36,6 @@ Public Class CierreCajaAutomatico
         'Para insertar valores en la cabecera
         Dim numCierre As Long
         Dim comando As New SqlCommand
-        cnn = New SqlConnection
         cnn = ser.Abrir
         numCierre = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
         If numCierre = 0 Then
@@ -137,7 +136,6 @@ Public Class CierreCajaAutomatico
         'Para insertar valores en la cabecera
         Dim numCierre As Long
         Dim comando As New SqlCommand
-        cnn = New SqlConnection
         cnn = ser.Abrir
         numCierre = max.MaximoMas1("NUMCIERRE", "CAJACIERRE", cnn)
         If numCierre = 0 Then
@@ -329,7 +327,6 @@ Public Class CierreCajaAutomatico
               "(SELECT MAX(CO.FECHAMOVIMIENTO) FROM COTIZACION CO WHERE " & _
               "CO.CODMONEDA = M.CODMONEDA)"
         Try
-            cnn = New SqlConnection
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
@@ -348,7 +345,6 @@ Public Class CierreCajaAutomatico
 
         Dim comando As New SqlCommand
 
-        cnn = New SqlConnection
         cnn = ser.Abrir
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "EliminarCierreCaja")
         comando.Connection = cnn
@@ -546,7 +542,6 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
         comando.Parameters.AddWithValue("@Fecha_cierre", If(Fecha_cierre, ""))
         Try
 
-            cnn = New SqlConnection
             cnn = ser.Abrir
             comando.Connection = cnn
             comando.CommandText = sql
