@@ -12,14 +12,7 @@ Public Class CierreCaja
     Dim sql As String
     Dim myTrans As SqlTransaction
     Dim cmd As SqlCommand
-    Dim ds As DataSet
-    Dim dr As SqlDataReader
-    Dim da As SqlDataAdapter
     Dim cnn As SqlClient.SqlConnection
-    Dim strFecha As String
-    Dim formato As New System.Globalization.CultureInfo("es-PY", True)
-    Dim fecha As Date
-    Dim b As Date
     Dim cotizacion1 As String
     Dim cotizacion2 As String
     Dim importe As String

@@ -1,7 +1,6 @@
 Imports BD
 Imports Funcion
 Imports System.Data.SqlClient
-Imports System.Globalization
 Imports SentAuditoria
 
 Public Class CierreCajaAutomatico
@@ -14,16 +13,7 @@ Public Class CierreCajaAutomatico
     Dim sql As String 'Sql a ejecutar
     Dim myTrans As SqlTransaction 'Coneccion de transaccion
     Dim cmd As SqlCommand 'Comando
-    Dim ds As DataSet 'DataSet
-    Dim dr As SqlDataReader 'DataReader
-    Dim da As SqlDataAdapter 'DataAdapter
     Dim cnn As SqlConnection
-
-
-    Dim strFecha As String 'Para tomar la fecha como string
-    Dim formato As New CultureInfo("es-PY", True) 'Para tomar la fecha en formato Y-m-d
-    Dim fecha As Date 'Para tomar la fecha de inicio
-    Dim b As Date
 
     Dim cotizacion1 As String 'Para recuperar cotizacion 1
     Dim cotizacion2 As String 'Para recuperar cotizacion 2
