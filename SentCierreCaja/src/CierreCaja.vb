@@ -521,7 +521,6 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
     ''' Returns the new opening code, or 0 on failure. Codes start at 1, so 0 is never a valid code.
     ''' </summary>
     Public Function AbrirCaja(ByVal numcaja As Int32, ByVal fechaapertura As DateTime, ByVal DesSucursal As String, ByVal codUsuario As Integer, ByVal codEmpresa As Integer) As Integer
-        Dim dt As New DataTable()
         Dim cn As SqlClient.SqlConnection = Nothing
         Dim trans As SqlClient.SqlTransaction = Nothing
         Try

@@ -461,7 +461,6 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
 
     Function AbrirCaja(numcaja As Integer, fechaapertura As Date, DesSucursal As String, codUsuario As Integer, codEmpresa As Integer) As Integer
         Dim ABD As New ABD
-        Dim dataTable As New DataTable
         Dim cnn As SqlConnection = Nothing
         Dim trans As SqlTransaction = Nothing
 
