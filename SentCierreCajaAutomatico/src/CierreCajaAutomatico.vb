@@ -426,7 +426,7 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
     Function ExisteApertura(numapertura As Integer) As Boolean
         Try
             Dim q As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM APERTURACAJA WHERE CODAPERTURA =" & numapertura))
-            Return CBool(q > 0)
+            Return q > 0
         Catch ex As Exception
             MsgBox("Ha ocurrido un error al recuperar los datos. Detalles:" & vbNewLine & _
                    ex.ToString(), MsgBoxStyle.Information)
@@ -438,7 +438,7 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
     Function AperturaPerteneceALaCaja(numapertura As Integer, numcaja As Integer) As Boolean
         Try
             Dim q As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM APERTURACAJA WHERE CODAPERTURA =" & numapertura & " AND NUMCAJA =" & numcaja))
-            Return CBool(q > 0)
+            Return q > 0
         Catch ex As Exception
             MsgBox("Ha ocurrido un error al recuperar los datos. Detalles:" & vbNewLine & _
                    ex.ToString(), MsgBoxStyle.Information)
@@ -450,7 +450,7 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
     Function AperturaCerrada(numapertura As Integer) As Boolean
         Try
             Dim q As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM CAJACIERRE WHERE CODAPERTURA =" & numapertura))
-            Return CBool(q > 0)
+            Return q > 0
         Catch ex As Exception
             MsgBox("Ha ocurrido un error al recuperar los datos. Detalles:" & vbNewLine & _
                    ex.ToString(), MsgBoxStyle.Information)
