@@ -425,8 +425,8 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
 
     Function ExisteApertura(numapertura As Integer) As Boolean
         Try
-            Dim q As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM APERTURACAJA WHERE CODAPERTURA =" & numapertura))
-            Return q > 0
+            Dim count As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM APERTURACAJA WHERE CODAPERTURA =" & numapertura))
+            Return count > 0
         Catch ex As Exception
             MsgBox("Ha ocurrido un error al recuperar los datos. Detalles:" & vbNewLine & _
                    ex.ToString(), MsgBoxStyle.Information)
@@ -437,8 +437,8 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
 
     Function AperturaPerteneceALaCaja(numapertura As Integer, numcaja As Integer) As Boolean
         Try
-            Dim q As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM APERTURACAJA WHERE CODAPERTURA =" & numapertura & " AND NUMCAJA =" & numcaja))
-            Return q > 0
+            Dim count As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM APERTURACAJA WHERE CODAPERTURA =" & numapertura & " AND NUMCAJA =" & numcaja))
+            Return count > 0
         Catch ex As Exception
             MsgBox("Ha ocurrido un error al recuperar los datos. Detalles:" & vbNewLine & _
                    ex.ToString(), MsgBoxStyle.Information)
@@ -449,8 +449,8 @@ WHERE AC.NUMCAJA = " & numcaja & " AND NOT EXISTS (SELECT 1 FROM CAJACIERRE CJ W
 
     Function AperturaCerrada(numapertura As Integer) As Boolean
         Try
-            Dim q As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM CAJACIERRE WHERE CODAPERTURA =" & numapertura))
-            Return q > 0
+            Dim count As Integer = CInt(sentFuncion.ExecuteScalar("SELECT COUNT(1) FROM CAJACIERRE WHERE CODAPERTURA =" & numapertura))
+            Return count > 0
         Catch ex As Exception
             MsgBox("Ha ocurrido un error al recuperar los datos. Detalles:" & vbNewLine & _
                    ex.ToString(), MsgBoxStyle.Information)
