@@ -15,16 +15,12 @@ Partial Public Class Funcion
     Dim c As String
     Dim strFecha As String
     Dim formato As New System.Globalization.CultureInfo("es-PY", True)
-    Dim fecha As Date
-    Dim bb As Date
     Dim temp As Integer
     Dim cual As Integer 'Verificamos en que coma nos encontramos
     Dim A1 As Integer  'Rojo
     Dim A2 As Integer  'Verde
     Dim A3 As Integer  'Azul
     Dim cargando As String ' En esta variable cargaremos los datos
-    Dim TextoCuenta1 As String
-    Dim TextoCuenta2 As String
     Dim dt As New DataTable("dtResultado")
     Public Function ExecuteScalar(ByVal _consulta As String) As String
         ser = New ABD
