@@ -30,7 +30,6 @@ Partial Public Class Funcion
 
     'Devuelve todos los elementos de la tabla sucursal
     Public Function Sucursal(ByVal empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         sql = ""
@@ -46,9 +45,7 @@ Partial Public Class Funcion
 
     'Devuelve los elementos predeterminados de la tabla mandada como parametro
     Public Function Predeterminado(ByVal campo_Cod As String, ByVal campo_Num As String, ByVal campo_Des As String, ByVal nombre_tabla As String, ByVal valor_empresa As Long, Optional ByVal Nombre_Campo_Prioridad As String = "PRIORIDAD") As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
 
         sql = "SELECT  " & campo_Cod & " , rtrim(" & campo_Num & ") as " & campo_Num & " , rtrim(" & campo_Des & ") as  " & campo_Des & "  FROM " & nombre_tabla & "  WHERE CODEMPRESA = " & CStr(valor_empresa) & "  AND " & Nombre_Campo_Prioridad & " = 1"
@@ -122,9 +119,7 @@ Partial Public Class Funcion
 
     'Devuelve los registros de la tabla que coinciden con el valor buscado
     Public Function DsRecorrerTabla(ByVal nombre_campo_devuelto As String, ByVal nombre_tabla As String, ByVal campo_buscado As String, ByVal variable_buscada As String, ByVal codigo_empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         sql = ""
         sql = "SELECT rtrim(" & nombre_campo_devuelto & ") AS NUMCODIGO FROM " & nombre_tabla & " where " & campo_buscado & " = @valor and codempresa = '" & CStr(codigo_empresa) & "' "
         da = New SqlDataAdapter(sql, cnn)
@@ -189,7 +184,6 @@ Partial Public Class Funcion
 
     'Devuelve la moneda predeterminada de la empresa
     Public Function Moneda_Predeterminada(ByVal codigo_empresa As Long) As DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
         sql = ""
         sql = "SELECT  CODMONEDA, CODUSUARIO, CODEMPRESA, rtrim(NUMMONEDA) as NUMMONEDA, rtrim(DESMONEDA) as DESMONEDA, FECGRA, PRIORIDAD, rtrim(SIMBOLO) as SIMBOLO FROM MONEDA WHERE codempresa = " & CStr(codigo_empresa) & " AND prioridad = 1"
@@ -205,7 +199,6 @@ Partial Public Class Funcion
     'Devuelve las monedas y sus cotizaciones a la fecha; si no hay cotizacion devuelve 0
     Public Function Moneda_Cotizacion(ByVal codigo_empresa As Long, ByVal codigo_moneda As Long, Optional ByVal fecha As String = "no hay") As DataSet
 
-        cnn = New SqlConnection
         cnn = ser.Abrir
         If fecha = "no hay" Then
             b = DateTime.Parse(Now(), formato)
@@ -348,7 +341,6 @@ Partial Public Class Funcion
     'Inserta un registro en la tabla sistemas
     Public Function InsertarSistemas(ByVal Codigo_De_Usuario As Long, ByVal Codigo_De_Empresa As Long, ByVal Num_Sistemas As String, ByVal Descripcion_De_Sistemas As String) As Boolean
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         Dim CodRegistro As Long
@@ -426,7 +418,6 @@ Partial Public Class Funcion
     'Inserta un registro en la tabla modulos
     Public Function InsertarModulo(ByVal Codigo_De_Modulo As Long, ByVal Codigo_De_Sistemas As Long, ByVal Descripcion_De_Modulo As String, ByVal Codigo_De_Usuario As Long, ByVal Codigo_De_Empresa As Long) As Boolean
         ser = New BD.ABD
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         Dim sentencia As SqlCommand
@@ -466,7 +457,6 @@ Partial Public Class Funcion
 
     'Modifica los permisos de un modulo para un usuario
     Public Function ModificarModulos(ByVal Codigo_De_Modulo As Long, ByVal Codigo_De_Sistemas As Long, ByVal Codigo_De_Usuario As Long, ByVal ModSelect As Int32, ByVal ModInsert As Int32, ByVal ModUpdate As Int32, ByVal ModDelete As Int32, ByVal ModPrint As Int32, ByVal ModVencidas As Int32, ByVal ModLimiteCredito As Int32, ByVal ModDesc As Int32, ByVal ModAnular As Int32, ByVal Codigo_De_Empresa As Long) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
         Dim sentencia As SqlCommand
         sentencia = cnn.CreateCommand

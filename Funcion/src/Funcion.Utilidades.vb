@@ -372,7 +372,6 @@ Partial Public Class Funcion
 
         If flat Then
             mIva = New DataTable("IVA")
-            mIva = New DataTable("IVA")
             ' Create an instance of a DataColumn.
             Dim column As DataColumn
             column = New DataColumn("Codigo", Type.GetType("System.Int32"))

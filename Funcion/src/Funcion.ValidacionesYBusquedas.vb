@@ -276,8 +276,7 @@ Partial Public Class Funcion
                                            ) As SqlDataReader
 
         ser = New BD.ABD
-        Dim cnn As New SqlConnection
-        cnn = ser.Abrir
+        Dim cnn As SqlConnection = ser.Abrir
 
         sql = ""
         Dim fecha_inicio As String = Periodo_Fecha_Inicio(Codigo_De_Empresa)
@@ -333,8 +332,7 @@ Partial Public Class Funcion
                                            ) As SqlDataReader
 
         ser = New BD.ABD
-        Dim cnn As New SqlConnection
-        cnn = ser.Abrir
+        Dim cnn As SqlConnection = ser.Abrir
 
         sql = ""
 
@@ -395,8 +393,7 @@ Partial Public Class Funcion
                                           ) As SqlDataReader
 
         ser = New BD.ABD
-        Dim cnn As New SqlConnection
-        cnn = ser.Abrir
+        Dim cnn As SqlConnection = ser.Abrir
 
         sql = ""
         Select Case Orden
@@ -443,8 +440,7 @@ Partial Public Class Funcion
                                            ) As SqlDataReader
 
         ser = New BD.ABD
-        Dim cnn As New SqlConnection
-        cnn = ser.Abrir
+        Dim cnn As SqlConnection = ser.Abrir
 
         sql = ""
 

@@ -66,7 +66,6 @@ Partial Public Class Funcion
         End Try
     End Function
     Public Function Insertar(ByVal String_Global As String) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir()
         Dim Comando As SqlCommand = cnn.CreateCommand
         b = DateTime.Parse(Now.ToString(formato), formato)
