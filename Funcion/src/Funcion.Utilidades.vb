@@ -35,7 +35,6 @@ Partial Public Class Funcion
         End Select
     End Function
     Public Function validacion_rango_informe_por_COD(ByRef textbox_rango_desde As Windows.Forms.TextBox, ByRef textbox_rango_hasta As Windows.Forms.TextBox) As String
-        Dim fun As New Funcion
         Dim retorno As String = "0"
         If textbox_rango_desde.Text.Trim.Length <> 0 And textbox_rango_hasta.Text.Trim.Length <> 0 Then
             If IsNumeric(textbox_rango_desde.Tag) = True And IsNumeric(textbox_rango_hasta.Tag) = True Then
@@ -57,7 +56,6 @@ Partial Public Class Funcion
         Return retorno
     End Function
     Public Function TraeImporte(ByVal nombre_campo As String, ByVal nombre_tabla As String, ByVal campo_buscado As String, ByVal variable_ingresada As String, ByVal codigo_empresa As String) As Decimal
-        Dim Valor As Long = 1
         ser = New BD.ABD
         cnn = ser.Abrir
         sql = ""
@@ -208,7 +206,6 @@ Partial Public Class Funcion
 
             da = New SqlDataAdapter(sql, cnn)
             da.Fill(dt)
-            Dim llenar_data_grid As Integer = dt.Rows.Count - 1
             Return dt
         Catch ex As Exception
             MsgBox(ex.ToString)

@@ -180,7 +180,6 @@ Partial Public Class Funcion
 
 #Region "Validacion del Rango Numerico - Alfanumerico del Parametro"
     Public Function validacion_rango_informe(ByRef textbox_rango_desde As TextBox, ByRef textbox_rango_hasta As TextBox) As String
-        Dim obj As New Funcion
         Dim resultado_proceso As String = "0"
         If textbox_rango_desde.Text.Trim.Length <> 0 And textbox_rango_hasta.Text.Trim.Length <> 0 Then
             If IsNumeric(textbox_rango_desde.Text) And IsNumeric(textbox_rango_hasta.Text) Then
@@ -209,8 +208,6 @@ Partial Public Class Funcion
                                     ByVal codigo_de_moneda_del_articulo As Long, _
                                     ByVal moneda_seleccionada_para_informe As Long, _
                                     ByVal codigo_empresa As String) As Decimal
-
-        Dim obj As New Funcion
 
         'PROCESO DE CONVERSION DEL PRECIO SEGUN LA MONEDA SELECCIONADA    12/11/2011
         '-----------------------------------------------------------------------------------
@@ -482,7 +479,6 @@ Partial Public Class Funcion
 
 #Region "Validacion del Rango Numerico - Alfanumerico del Parametro"
     Public Function validacion_rango_informe(ByRef textbox_rango_desde As Control, ByRef textbox_rango_hasta As Control) As String
-        Dim obj As New Funcion
         Dim resultado_proceso As String = "0"
         If textbox_rango_desde.Text.Trim.Length <> 0 And textbox_rango_hasta.Text.Trim.Length <> 0 Then
             If IsNumeric(textbox_rango_desde.Text) And IsNumeric(textbox_rango_hasta.Text) Then
@@ -510,8 +506,6 @@ Partial Public Class Funcion
     Public Function calcular_precio_moneda_principal(ByVal ultimo_costo_articulo As String, _
                                     ByVal codigo_de_moneda_del_articulo As Long, _
                                     ByVal codigo_empresa As String) As Decimal
-
-        Dim obj As New Funcion
 
         'PROCESO DE CONVERSION DEL PRECIO SEGUN LA MONEDA SELECCIONADA    12/11/2011
         '-----------------------------------------------------------------------------------
