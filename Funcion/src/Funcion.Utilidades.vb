@@ -81,12 +81,10 @@ Partial Public Class Funcion
     End Function
     'Importe con cantidad de decimales (importe, cantidad de decimales)
     Public Function Ajuste(ByVal importe As Decimal, ByVal candecimales As Integer)
-        Dim Valor As Decimal
         If importe - Int(importe) = 0.5 And candecimales = 0 Then
             importe = importe + 0.01
         End If
-        Valor = Math.Round(importe, candecimales)
-        Return Valor
+        Return Math.Round(importe, candecimales)
     End Function
 
     'Retorna el texto del mes

@@ -121,12 +121,10 @@ Partial Public Class Funcion
         sql = "SELECT MAX(" & nombre_campo & ") AS MAXIMO FROM " & nombre_tabla & ""
         Try
             cmd = New SqlCommand(sql, cnn)
-            Dim variable As Long
             dr = cmd.ExecuteReader()
             Try
                 While dr.Read()
-                    variable = dr.Item("MAXIMO")
-                    Return variable
+                    Return dr.Item("MAXIMO")
                 End While
             Catch ex As Exception
                 Return 0
@@ -150,9 +148,7 @@ Partial Public Class Funcion
             dr = cmd.ExecuteReader()
             Try
                 dr.Read()
-                Dim a As String
-                a = dr.Item("maximo")
-                Return a
+                Return dr.Item("maximo")
             Catch ex As Exception
                 Return 0
             Finally
@@ -199,7 +195,6 @@ Partial Public Class Funcion
         End Try
     End Function
     Public Function AsientoDeDonde(ByVal Codigo_De_Empresa As Long, ByVal Codigo_De_Asiento As Long) As String
-        Dim temp As String
         ser = New ABD
         cnn = ser.Abrir()
         Try
@@ -212,8 +207,7 @@ Partial Public Class Funcion
                 dr.Read()
                 b = dr.Item("Resultado")
                 If b <> "" And b <> 0 Then
-                    temp = " Compras"
-                    Return temp
+                    Return " Compras"
                 End If
                 dr.Close()
             Catch ex As Exception
@@ -227,8 +221,7 @@ Partial Public Class Funcion
                 dr.Read()
                 b = dr.Item("Resultado")
                 If b <> "" And b <> 0 Then
-                    temp = " Ventas"
-                    Return temp
+                    Return " Ventas"
                 End If
             Catch ex As Exception
                 dr.Close()
@@ -265,12 +258,10 @@ Partial Public Class Funcion
         Try
             cmd = New SqlCommand(sql, cnn)
             cmd.Parameters.AddWithValue("@valor", If(variable_ingresada, ""))
-            Dim variable As Long
             dr = cmd.ExecuteReader()
             Try
                 dr.Read()
-                variable = dr.Item("maximo")
-                Return variable
+                Return dr.Item("maximo")
             Catch ex As Exception
                 Return 0
             Finally
@@ -282,7 +273,6 @@ Partial Public Class Funcion
         End Try
     End Function
     Public Function Periodo_Fecha_Inicio(ByVal Codigo_de_Empresa As Long) As String
-        Dim variable As String
         ser = New ABD
         cnn = ser.Abrir()
         sql = ""
@@ -292,8 +282,7 @@ Partial Public Class Funcion
             dr = cmd.ExecuteReader()
             Try
                 dr.Read()
-                variable = dr.Item("valor")
-                Return variable
+                Return dr.Item("valor")
             Catch ex As Exception
                 Return 0
             Finally
@@ -305,7 +294,6 @@ Partial Public Class Funcion
         End Try
     End Function
     Public Function Periodo_Fecha_Fin(ByVal Codigo_de_Empresa As Long) As String
-        Dim variable As String
         ser = New ABD
         cnn = ser.Abrir()
         sql = ""
@@ -315,8 +303,7 @@ Partial Public Class Funcion
             dr = cmd.ExecuteReader()
             Try
                 dr.Read()
-                variable = dr.Item("valor")
-                Return variable
+                Return dr.Item("valor")
             Catch ex As Exception
                 Return 0
             Finally
@@ -334,12 +321,10 @@ Partial Public Class Funcion
         sql = "SELECT COUNT(" & Campo_a_Buscar_Cantidad & ") as CANTIDAD FROM SISTEMAS"
         Try
             cmd = New SqlCommand(sql, cnn)
-            Dim variable As String
             dr = cmd.ExecuteReader()
             Try
                 dr.Read()
-                variable = dr.Item("CANTIDAD")
-                Return variable
+                Return dr.Item("CANTIDAD")
             Catch ex As Exception
                 Return 0
             Finally
