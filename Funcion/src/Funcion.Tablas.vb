@@ -422,10 +422,10 @@ Partial Public Class Funcion
 
         Dim sentencia As SqlCommand
         sentencia = cnn.CreateCommand
-        Dim sentencia_sql As SqlTransaction
-        sentencia_sql = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "InsertarModulos")
+        Dim transaccion As SqlTransaction
+        transaccion = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "InsertarModulos")
         sentencia.Connection = cnn
-        sentencia.Transaction = sentencia_sql
+        sentencia.Transaction = transaccion
 
         Try
             sql = ""
@@ -436,14 +436,14 @@ Partial Public Class Funcion
             sentencia.Parameters.AddWithValue("@desmodulo", If(Descripcion_De_Modulo, ""))
 
             sentencia.ExecuteNonQuery()
-            sentencia_sql.Commit()
+            transaccion.Commit()
             Return True
         Catch ex As Exception
             'transaccion incompleta, deshacer cambios
             Try
-                sentencia_sql.Rollback("InsertarModulos")
+                transaccion.Rollback("InsertarModulos")
             Catch er As SqlException
-                If sentencia_sql.Connection IsNot Nothing Then
+                If transaccion.Connection IsNot Nothing Then
                     Return False
                 End If
             End Try
@@ -460,25 +460,25 @@ Partial Public Class Funcion
         cnn = ser.Abrir
         Dim sentencia As SqlCommand
         sentencia = cnn.CreateCommand
-        Dim sentencia_sql As SqlTransaction
+        Dim transaccion As SqlTransaction
         b = DateTime.Parse(Now(), formato)
         strFecha = b
-        sentencia_sql = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "UpdateModulo")
+        transaccion = cnn.BeginTransaction(System.Data.IsolationLevel.ReadCommitted, "UpdateModulo")
         sentencia.Connection = cnn
-        sentencia.Transaction = sentencia_sql
+        sentencia.Transaction = transaccion
         Try
             sql = "UPDATE MODULOS SET [SELECT] = " & ModSelect & ", [INSERT] = " & ModInsert & ", [UPDATE] = " & ModUpdate & ", [DELETE] = " & ModDelete & ", [PRINT] = " & ModPrint & ", VENCIDAS = " & ModVencidas & ", LIMITECREDITO = " & ModLimiteCredito & ", [DESC] = " & ModDesc & ", ANULAR = " & ModAnular & ", FECGRA = '" & strFecha & "' WHERE CODMODULO = " & Codigo_De_Modulo & " AND CODSISTEMAS = " & Codigo_De_Sistemas & " AND USUARIO = " & Codigo_De_Usuario & ""
             sentencia.CommandText = sql
 
             sentencia.ExecuteNonQuery()
-            sentencia_sql.Commit()
+            transaccion.Commit()
             Return True
         Catch ex As Exception
             'transaccion incompleta, deshacer cambios
             Try
-                sentencia_sql.Rollback("UpdateModulo")
+                transaccion.Rollback("UpdateModulo")
             Catch er As SqlException
-                If sentencia_sql.Connection IsNot Nothing Then
+                If transaccion.Connection IsNot Nothing Then
                     Return False
                 End If
             End Try

@@ -160,13 +160,13 @@ Partial Public Class Funcion
         End Try
     End Function
     Public Function FechaEnPeriodo(ByVal Fecha_A_Analizar As String, ByVal Codgio_Empresa As Long) As Boolean
-        Dim a As Date
-        Dim b As Date
-        Dim c As Date
-        a = Periodo_Fecha_Inicio(Codgio_Empresa)
-        b = Periodo_Fecha_Fin(Codgio_Empresa)
-        c = Fecha_A_Analizar
-        If c >= a And c <= b Then
+        Dim fecha_inicio As Date
+        Dim fecha_fin As Date
+        Dim fecha As Date
+        fecha_inicio = Periodo_Fecha_Inicio(Codgio_Empresa)
+        fecha_fin = Periodo_Fecha_Fin(Codgio_Empresa)
+        fecha = Fecha_A_Analizar
+        If fecha >= fecha_inicio And fecha <= fecha_fin Then
             Return True
         Else
             Return False
@@ -202,11 +202,11 @@ Partial Public Class Funcion
             sql = "select isnull(COM.CODconCOMPRA, 0) AS Resultado from concompras com where  com.codempresa = " & Codigo_De_Empresa & " AND com.CODASIENTO = " & Codigo_De_Asiento & ""
             cmd = New SqlCommand(sql, cnn)
             dr = cmd.ExecuteReader()
-            Dim b As String
+            Dim resultado As String
             Try
                 dr.Read()
-                b = dr.Item("Resultado")
-                If b <> "" And b <> 0 Then
+                resultado = dr.Item("Resultado")
+                If resultado <> "" And resultado <> 0 Then
                     Return " Compras"
                 End If
                 dr.Close()
@@ -219,8 +219,8 @@ Partial Public Class Funcion
             dr = cmd.ExecuteReader()
             Try
                 dr.Read()
-                b = dr.Item("Resultado")
-                If b <> "" And b <> 0 Then
+                resultado = dr.Item("Resultado")
+                If resultado <> "" And resultado <> 0 Then
                     Return " Ventas"
                 End If
             Catch ex As Exception
