@@ -17,7 +17,6 @@ Partial Public Class Funcion
         Dim codMonedaProducto As Long
         Dim CantidadComprada As Decimal
         Dim CostoCompraMonProduto As Decimal
-        Dim costoCompraMon As Decimal
         Dim STOCK As Decimal
         Dim costoAnterior As Decimal
         Dim CSTCOM As String
@@ -173,7 +172,6 @@ Partial Public Class Funcion
             costoPromedio = 0
             Dim codCompra As Long = 0
             Dim codAjuste As Long = 0
-            Dim tipoAjuste As Long
             Dim codMonedaAnterior As Long
             Dim cotizacionAnterior As Decimal
 
@@ -212,16 +210,9 @@ Partial Public Class Funcion
         Dim i As Integer
         Dim codProducto As Long
         Dim despProducto As String
-        Dim codigoBarra As String
         Dim fechaOP As String
-        Dim costoProm As Decimal
-        Dim codMonedaProducto As Long
-        Dim CantidadComprada As Decimal
-        Dim costoCompraMon As Decimal
         Dim costoAnterior As Decimal
-        Dim CSTCOM As String
         Dim CSTPRO As String
-        Dim cotizacionFecha As Decimal
         Dim codOrdenProduccion As Long
 
         Try

@@ -11,7 +11,7 @@ Partial Public Class Funcion
         Dim _Tabla As New DataTable("PRODUCTOS")
         Dim I As Integer
         Dim Costo As String
-        Dim Stock, StockIn, StockOut, SaldoActual, CPP, CPPAnterior, Costo_Anterior, Costo_Actual As Decimal
+        Dim StockIn As Decimal
         Try
             sql = ""
             sql = " SELECT MAX(V.FECHAVENTA) AS FECHA, MAX(VD.CODPRODUCTO) AS PRODUCTO, " _
@@ -36,9 +36,6 @@ Partial Public Class Funcion
 
             For I = 0 To _Tabla.Rows.Count - 1 Step 1
                 StockIn = 0
-                Stock = 0
-                SaldoActual = 0
-                CPP = 0
                 Costo = "0"
 
                 If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", _
@@ -117,7 +114,7 @@ Partial Public Class Funcion
         Dim _Tabla As New DataTable("PRODUCTOS")
         Dim I As Integer
         Dim Costo As String
-        Dim Stock, StockIn, StockOut, SaldoActual, CPP, CPPAnterior, Costo_Anterior, Costo_Actual As Decimal
+        Dim StockIn As Decimal
         Try
             sql = ""
             sql = " SELECT MAX(D.FECHADEVOLUCION) AS FECHA, MAX(DD.CODPRODUCTO) AS PRODUCTO, " _
@@ -142,9 +139,6 @@ Partial Public Class Funcion
 
             For I = 0 To _Tabla.Rows.Count - 1 Step 1
                 StockIn = 0
-                Stock = 0
-                SaldoActual = 0
-                CPP = 0
                 Costo = "0"
 
                 If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", _
@@ -236,7 +230,7 @@ Partial Public Class Funcion
         Dim CodProducto, CodMonedaAjuste, CodMonedaProducto As Long
         Dim DesProducto, Fecha, CodAjuste, Comprobante, Nro As String, Cantidad, CostoAjuste As Decimal
         Dim Costo As String
-        Dim Stock, StockIn, StockOut, SaldoActual, CPP, CPPAnterior, Cotizacion, Costo_Anterior, Costo_Actual As Decimal
+        Dim Cotizacion As Decimal
 
         Try
             sql = ""

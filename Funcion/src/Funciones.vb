@@ -11,7 +11,6 @@ Partial Public Class Funcion
         Dim Total As Integer
         Dim CODPRODUCTO As Long
         Dim DESPRODUCTO, FechaIngreso As String
-        Dim CodSucursal As Long
         Try
 
             sql = ""
