@@ -16,11 +16,11 @@ Partial Public Class Funcion
         Dim costoProm As Decimal
         Dim codMonedaProducto As Long
         Dim CantidadComprada As Decimal
-        Dim CostoCompraMonProduto As Decimal
+        Dim CostoCompraMonProducto As Decimal
         Dim STOCK As Decimal
         Dim costoAnterior As Decimal
-        Dim CSTCOM As String
-        Dim CSTPRO As String
+        Dim costoAnteriorTexto As String
+        Dim costoPromedioTexto As String
         Dim cotizacionFecha As Decimal
         Try
             sql = ""
@@ -69,7 +69,7 @@ Partial Public Class Funcion
                 codMonedaProducto = dt.Rows(i).Item("CODMONEDAPRODUCTO")
                 cotizacionFecha = dt.Rows(i).Item("COTIZACIONFECHA")
                 CantidadComprada = dt.Rows(i).Item("CANTIDADCOMPRADA")
-                CostoCompraMonProduto = dt.Rows(i).Item("COSTOCOMPRAMONPRODUCTO")
+                CostoCompraMonProducto = dt.Rows(i).Item("COSTOCOMPRAMONPRODUCTO")
                 STOCK = CalcularStockAntesFecha(codProducto, fechaCompra, codEmpresa, CODPOLLITO, CODPOLLO, 0)
                 If STOCK < 0 Then
                 End If
@@ -82,26 +82,26 @@ Partial Public Class Funcion
                 End If
                 Select Case STOCK
                     Case 0
-                        costoProm = CostoCompraMonProduto
+                        costoProm = CostoCompraMonProducto
                     Case Is < 0
-                        costoProm = CostoCompraMonProduto
+                        costoProm = CostoCompraMonProducto
                     Case Is > 0
-                        costoProm = Math.Round(((STOCK * costoAnterior) + (CantidadComprada * CostoCompraMonProduto)) / (STOCK + CantidadComprada), 5)
+                        costoProm = Math.Round(((STOCK * costoAnterior) + (CantidadComprada * CostoCompraMonProducto)) / (STOCK + CantidadComprada), 5)
                 End Select
 
-                CSTPRO = Math.Round(costoProm, 5).ToString(formato)
-                CSTPRO = CSTPRO.Replace(".", "")
-                CSTPRO = CSTPRO.Replace(",", ".")
-                CSTCOM = Math.Round(costoAnterior, 5).ToString(formato)
-                CSTCOM = CSTCOM.Replace(".", "")
-                CSTCOM = CSTCOM.Replace(",", ".")
+                costoPromedioTexto = Math.Round(costoProm, 5).ToString(formato)
+                costoPromedioTexto = costoPromedioTexto.Replace(".", "")
+                costoPromedioTexto = costoPromedioTexto.Replace(",", ".")
+                costoAnteriorTexto = Math.Round(costoAnterior, 5).ToString(formato)
+                costoAnteriorTexto = costoAnteriorTexto.Replace(".", "")
+                costoAnteriorTexto = costoAnteriorTexto.Replace(",", ".")
                 ser.Abrir(cnn)
                 cmd = New SqlCommand
                 cmd.Parameters.AddWithValue("@COTIZACIONFECHA", cotizacionFecha)
                 cmd.Connection = cnn
                 sql = ""
-                sql = " UPDATE COMPRASDETALLE SET COSTOPROMEDIO = " & CSTPRO & ", " & vbCrLf & _
-                      "       COSTOPROMEDIOMAESTRO = " & CSTCOM & " " & vbCrLf & _
+                sql = " UPDATE COMPRASDETALLE SET COSTOPROMEDIO = " & costoPromedioTexto & ", " & vbCrLf & _
+                      "       COSTOPROMEDIOMAESTRO = " & costoAnteriorTexto & " " & vbCrLf & _
                       "       WHERE CODCOMPRA IN (SELECT C.CODCOMPRA " & _
                       "                           FROM COMPRAS C INNER JOIN COMPRASDETALLE CD ON CD.CODCOMPRA = C.CODCOMPRA " & _
                       "                           WHERE C.FECHACOMPRA = CAST('" & fechaCompra & "' AS DATETIME) " & _
@@ -118,8 +118,8 @@ Partial Public Class Funcion
                       " FETCH NEXT FROM CURSORCOMPRAS INTO @CODCOMPRA, @COTIZACION1 " & vbCrLf & _
                       " WHILE @@FETCH_STATUS = 0 " & vbCrLf & _
                       " BEGIN " & vbCrLf & _
-                      " SET @AUX = " & CSTPRO & "  *  @COTI / @COTIZACION1 " & vbCrLf & _
-                      " SET @AUX1 = " & CSTCOM & "  *  @COTI / @COTIZACION1 " & vbCrLf & _
+                      " SET @AUX = " & costoPromedioTexto & "  *  @COTI / @COTIZACION1 " & vbCrLf & _
+                      " SET @AUX1 = " & costoAnteriorTexto & "  *  @COTI / @COTIZACION1 " & vbCrLf & _
                       " UPDATE COMPRASDETALLE SET COSTOPROMEDIO = @AUX, " & vbCrLf & _
                       " COSTOPROMEDIOMAESTRO =  @AUX1 " & vbCrLf & _
                       " WHERE CODCOMPRA = @CODCOMPRA AND CODPRODUCTO = " & codProducto & "  " & vbCrLf & _
@@ -131,7 +131,7 @@ Partial Public Class Funcion
                 cmd.ExecuteNonQuery()
 
                 sql = ""
-                sql = " UPDATE PRODUCTOS SET COSTOPP = " & CSTPRO & " " & _
+                sql = " UPDATE PRODUCTOS SET COSTOPP = " & costoPromedioTexto & " " & _
                        "       WHERE CODPRODUCTO = " & codProducto
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
@@ -139,7 +139,7 @@ Partial Public Class Funcion
                       " WHERE CODPRODUCTO = " & codProducto & " AND " & vbCrLf & _
                       " FECHA = CAST('" & fechaCompra & "' AS DATETIME)) " & vbCrLf & _
                       " BEGIN " & vbCrLf & _
-                      "   UPDATE COSTOPROMEDIO SET COSTOPROMEDIO = " & CSTPRO & " " & vbCrLf & _
+                      "   UPDATE COSTOPROMEDIO SET COSTOPROMEDIO = " & costoPromedioTexto & " " & vbCrLf & _
                       "   WHERE CODPRODUCTO = " & codProducto & " " & vbCrLf & _
                       "   AND FECHA = CAST('" & fechaCompra & "' AS DATETIME) " & vbCrLf & _
                       " END " & vbCrLf & _
@@ -147,7 +147,7 @@ Partial Public Class Funcion
                       " BEGIN " & vbCrLf & _
                       "   INSERT COSTOPROMEDIO (CODPRODUCTO, FECHA, CODSUCURSAL, COSTOPROMEDIO, CODUSUARIO, CODEMPRESA, FECGRA) " & vbCrLf & _
                       "   VALUES(" & codProducto & ", '" & fechaCompra & "', " & vbCrLf & _
-                      "   " & dt.Rows(i).Item("SUCURSAL") & ", " & CSTPRO & ", " & codUsuario & ", " & codEmpresa & ", GETDATE()) " & vbCrLf & _
+                      "   " & dt.Rows(i).Item("SUCURSAL") & ", " & costoPromedioTexto & ", " & codUsuario & ", " & codEmpresa & ", GETDATE()) " & vbCrLf & _
                       " END "
 
                 cmd.CommandText = sql
@@ -212,7 +212,7 @@ Partial Public Class Funcion
         Dim despProducto As String
         Dim fechaOP As String
         Dim costoAnterior As Decimal
-        Dim CSTPRO As String
+        Dim costoPromedioTexto As String
         Dim codOrdenProduccion As Long
 
         Try
@@ -253,14 +253,14 @@ Partial Public Class Funcion
                 End If
 
                 codOrdenProduccion = dt.Rows(i).Item("CODORDENPRODUCCION")
-                CSTPRO = costoAnterior.ToString(formato)
-                CSTPRO = CSTPRO.Replace(".", "")
-                CSTPRO = CSTPRO.Replace(",", ".")
+                costoPromedioTexto = costoAnterior.ToString(formato)
+                costoPromedioTexto = costoPromedioTexto.Replace(".", "")
+                costoPromedioTexto = costoPromedioTexto.Replace(",", ".")
                 ser.Abrir(cnn)
                 cmd.Connection = cnn
                 'actualizamos la materia
                 sql = ""
-                sql = " UPDATE ORDENPRODUCCIONMATERIAPRIMA SET COSTO = " & CSTPRO & vbCrLf & _
+                sql = " UPDATE ORDENPRODUCCIONMATERIAPRIMA SET COSTO = " & costoPromedioTexto & vbCrLf & _
                       "       WHERE CODORDENPRODUCCION = " & codOrdenProduccion & vbCrLf & _
                       "       AND CODPRODUCTOMATERIAPRIMA = " & codProducto
                 cmd.CommandText = sql

@@ -11,7 +11,7 @@ Partial Public Class Funcion
         Dim _Tabla As New DataTable("PRODUCTOS")
         Dim I As Integer
         Dim Costo As String
-        Dim StockIn As Decimal
+        Dim CostoPromedio As Decimal
         Try
             sql = ""
             sql = " SELECT MAX(V.FECHAVENTA) AS FECHA, MAX(VD.CODPRODUCTO) AS PRODUCTO, " _
@@ -35,24 +35,24 @@ Partial Public Class Funcion
             ser.Cerrar(cnn)
 
             For I = 0 To _Tabla.Rows.Count - 1 Step 1
-                StockIn = 0
+                CostoPromedio = 0
                 Costo = "0"
 
                 If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", _
                                 "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                 & "FECHA <= CAST('" & _Tabla.Rows(I).Item("FECHA") & "' AS DATETIME) ---", "", "") = 0 Then
-                    StockIn = CalcularCostoAnterior(_Tabla.Rows(I).Item("PRODUCTO"), _Tabla.Rows(I).Item("FECHA"), 1, 1)
+                    CostoPromedio = CalcularCostoAnterior(_Tabla.Rows(I).Item("PRODUCTO"), _Tabla.Rows(I).Item("FECHA"), 1, 1)
                 Else
                     Dim Fecha_Max As String = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA <= CAST('" & _Tabla.Rows(I).Item("FECHA") & "' AS DATETIME) ---", "", 0)
-                    StockIn = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
+                    CostoPromedio = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA = CAST('" & Fecha_Max & "' AS DATETIME) ---", "", 0)
                 End If
 
-                If StockIn <> 0 Then
-                    Costo = StockIn.ToString(formato)
+                If CostoPromedio <> 0 Then
+                    Costo = CostoPromedio.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
                     'ACTUALIZAR COSITO DE VENTA
@@ -75,10 +75,10 @@ Partial Public Class Funcion
                     Dim Fecha_Min As String = Descripcion_Tabla("CONVERT(VARCHAR(10), MIN(FECHA), 103)", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA >= CAST('" & _Tabla.Rows(I).Item("FECHA") & "' AS DATETIME) ---", "", 0)
-                    StockIn = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
+                    CostoPromedio = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA = CAST('" & Fecha_Min & "' AS DATETIME) ---", "", 0)
-                    Costo = StockIn.ToString(formato)
+                    Costo = CostoPromedio.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
                     ser.Abrir(cnn)
@@ -114,7 +114,7 @@ Partial Public Class Funcion
         Dim _Tabla As New DataTable("PRODUCTOS")
         Dim I As Integer
         Dim Costo As String
-        Dim StockIn As Decimal
+        Dim CostoPromedio As Decimal
         Try
             sql = ""
             sql = " SELECT MAX(D.FECHADEVOLUCION) AS FECHA, MAX(DD.CODPRODUCTO) AS PRODUCTO, " _
@@ -138,24 +138,24 @@ Partial Public Class Funcion
             ser.Cerrar(cnn)
 
             For I = 0 To _Tabla.Rows.Count - 1 Step 1
-                StockIn = 0
+                CostoPromedio = 0
                 Costo = "0"
 
                 If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", _
                                 "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                 & "FECHA <= CAST('" & _Tabla.Rows(I).Item("FECHA") & "' AS DATETIME) ---", "", "") = 0 Then
-                    StockIn = CalcularCostoAnterior(_Tabla.Rows(I).Item("PRODUCTO"), _Tabla.Rows(I).Item("FECHA"), 1, 1)
+                    CostoPromedio = CalcularCostoAnterior(_Tabla.Rows(I).Item("PRODUCTO"), _Tabla.Rows(I).Item("FECHA"), 1, 1)
                 Else
                     Dim Fecha_Max As String = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA <= CAST('" & _Tabla.Rows(I).Item("FECHA") & "' AS DATETIME) ---", "", 0)
-                    StockIn = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
+                    CostoPromedio = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA = CAST('" & Fecha_Max & "' AS DATETIME) ---", "", 0)
                 End If
 
-                If StockIn <> 0 Then
-                    Costo = StockIn.ToString(formato)
+                If CostoPromedio <> 0 Then
+                    Costo = CostoPromedio.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
                     'ACTUALIZAR COSITO DE VENTA
@@ -172,10 +172,10 @@ Partial Public Class Funcion
                     Dim Fecha_Min As String = Descripcion_Tabla("CONVERT(VARCHAR(10), MIN(FECHA), 103)", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA >= CAST('" & _Tabla.Rows(I).Item("FECHA") & "' AS DATETIME) ---", "", 0)
-                    StockIn = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
+                    CostoPromedio = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", _
                                             "CODPRODUCTO = " & _Tabla.Rows(I).Item("PRODUCTO") & " AND " _
                                             & "FECHA = CAST('" & Fecha_Min & "' AS DATETIME) ---", "", 0)
-                    Costo = StockIn.ToString(formato)
+                    Costo = CostoPromedio.ToString(formato)
                     Costo = Costo.Replace(".", "")
                     Costo = Costo.Replace(",", ".")
 

@@ -276,8 +276,8 @@ Partial Public Class Funcion
         Dim dt As New DataTable("AJUSTES")
         Dim i As Integer
         Dim CodProducto, CodProductoFor As Long
-        Dim despro, fech, CodAju, comp, numAju As String
-        Dim codMonActualAju, codMonActualProd As Long
+        Dim desProducto, fechaAjuste, CodAju, comprobante, numAju As String
+        Dim codMonedaAjuste, codMonedaProducto As Long
         Dim cotizacion As Decimal
         Try
             sql = ""
@@ -314,44 +314,44 @@ Partial Public Class Funcion
             For i = 0 To dt.Rows.Count - 1
                 CodProducto = dt.Rows(i).Item("CODPRODUCTO")
                 CodProductoFor = 0
-                despro = dt.Rows(i).Item("DESPRODUCTO")
-                fech = dt.Rows(i).Item("FECHA")
+                desProducto = dt.Rows(i).Item("DESPRODUCTO")
+                fechaAjuste = dt.Rows(i).Item("FECHA")
                 CodAju = dt.Rows(i).Item("CODAJUSTE")
-                comp = dt.Rows(i).Item("COMPROBANTE")
+                comprobante = dt.Rows(i).Item("COMPROBANTE")
                 numAju = dt.Rows(i).Item("NUMAJUSTE")
-                codMonActualAju = dt.Rows(i).Item("CODMONEDAAJUSTE")
-                codMonActualProd = dt.Rows(i).Item("CODMONEDAPRODUCTO")
+                codMonedaAjuste = dt.Rows(i).Item("CODMONEDAAJUSTE")
+                codMonedaProducto = dt.Rows(i).Item("CODMONEDAPRODUCTO")
                 cotizacion = dt.Rows(i).Item("COTIZACION")
 
                 Dim costo As Decimal
 
                 If CodProductoFor = 0 Then
-                    If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProducto & " AND FECHA <= CAST('" & fech & "' AS DATETIME) ---", "", "") = 0 Then
-                        costo = CalcularCostoAnterior(CodProducto, fech, 1, 1D)
+                    If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProducto & " AND FECHA <= CAST('" & fechaAjuste & "' AS DATETIME) ---", "", "") = 0 Then
+                        costo = CalcularCostoAnterior(CodProducto, fechaAjuste, 1, 1D)
                     Else
-                        Dim fe As String
-                        fe = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProducto & " AND FECHA <= CAST('" & fech & "' AS DATETIME) ---", "", 0)
-                        costo = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProducto & " AND FECHA = CAST('" & fe & "' AS DATETIME) ---", "", 0)
+                        Dim fechaMaxima As String
+                        fechaMaxima = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProducto & " AND FECHA <= CAST('" & fechaAjuste & "' AS DATETIME) ---", "", 0)
+                        costo = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProducto & " AND FECHA = CAST('" & fechaMaxima & "' AS DATETIME) ---", "", 0)
                     End If
                 Else
-                    If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProductoFor & " AND FECHA <= CAST('" & fech & "' AS DATETIME) ---", "", "") = 0 Then
-                        costo = CalcularCostoAnterior(CodProductoFor, fech, 1, 1D)
+                    If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProductoFor & " AND FECHA <= CAST('" & fechaAjuste & "' AS DATETIME) ---", "", "") = 0 Then
+                        costo = CalcularCostoAnterior(CodProductoFor, fechaAjuste, 1, 1D)
                     Else
-                        Dim fe As String
-                        fe = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProductoFor & " AND FECHA <= CAST('" & fech & "' AS DATETIME) ---", "", 0)
-                        costo = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProductoFor & " AND FECHA = CAST('" & fe & "' AS DATETIME) ---", "", 0)
+                        Dim fechaMaxima As String
+                        fechaMaxima = Descripcion_Tabla("CONVERT(VARCHAR(10), MAX(FECHA), 103)", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProductoFor & " AND FECHA <= CAST('" & fechaAjuste & "' AS DATETIME) ---", "", 0)
+                        costo = Descripcion_Tabla("''), (COSTOPROMEDIO", "COSTOPROMEDIO", "CODPRODUCTO = " & CodProductoFor & " AND FECHA = CAST('" & fechaMaxima & "' AS DATETIME) ---", "", 0)
                     End If
                 End If
 
-                Dim ajueparaponer As String
-                ajueparaponer = System.Math.Round(costo, 5).ToString(formato)
-                ajueparaponer = ajueparaponer.Replace(".", "")
-                ajueparaponer = ajueparaponer.Replace(",", ".")
+                Dim costoTexto As String
+                costoTexto = System.Math.Round(costo, 5).ToString(formato)
+                costoTexto = costoTexto.Replace(".", "")
+                costoTexto = costoTexto.Replace(",", ".")
                 ser.Abrir(cnn)
                 cmd.Connection = cnn
 
                 sql = ""
-                sql = " UPDATE AJUSTEDETALLE SET COSTOPROMEDIO = " & ajueparaponer & "" & _
+                sql = " UPDATE AJUSTEDETALLE SET COSTOPROMEDIO = " & costoTexto & "" & _
                 "       WHERE CODAJUSTE = " & CodAju & "" & _
                 "       AND CODPRODUCTO = " & CodProducto
                 cmd.CommandText = sql

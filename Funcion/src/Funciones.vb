@@ -8,7 +8,7 @@ Partial Public Class Funcion
 
     Public Function ActualizarCostoPromedioIngresoProduccionDerivado(ByVal codUsuario As Long, ByVal codEmpresa As Long, ByVal condiciones As String, ByVal CODPOLLITO As Long, ByVal CODPOLLO As Long) As Boolean
         Dim dtRes As New DataTable("INGRESO")
-        Dim Total As Integer
+        Dim i As Integer
         Dim CODPRODUCTO As Long
         Dim DESPRODUCTO, FechaIngreso As String
         Try
@@ -33,15 +33,15 @@ Partial Public Class Funcion
             Dim CostoAnt As Decimal
             Dim CantidadIngreso As Decimal
             Dim CostoPromedio As String
-            For Total = 0 To dtRes.Rows.Count - 1
+            For i = 0 To dtRes.Rows.Count - 1
                 Stock = 0
                 CantidadIngreso = 0
                 CostoAnt = 0
                 Precio = 0
                 'Datos
-                CODPRODUCTO = dtRes.Rows(Total)("CODPRODUCTO")
-                DESPRODUCTO = dtRes.Rows(Total)("DESPRODUCTO")
-                FechaIngreso = dtRes.Rows(Total)("FECHA")
+                CODPRODUCTO = dtRes.Rows(i)("CODPRODUCTO")
+                DESPRODUCTO = dtRes.Rows(i)("DESPRODUCTO")
+                FechaIngreso = dtRes.Rows(i)("FECHA")
                 If (Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CODPRODUCTO & " AND FECHA < CAST('" & FechaIngreso & "' AS DATETIME) ---", "", "")) = 0 Then
                     CostoAnt = CalcularCostoAnterior(CODPRODUCTO, FechaIngreso, 1, 1)
                 Else
@@ -51,11 +51,11 @@ Partial Public Class Funcion
                 End If
                 Stock = CalcularStockAntesFecha(CODPRODUCTO, FechaIngreso, codEmpresa, CODPOLLITO, CODPOLLO, 0)
                 If Stock < 0 Then
-                    MsgBox("Cantidad negativa encontrada en fecha " & CDate(FechaIngreso).AddDays(-1).ToShortDateString & vbCrLf & "para el producto " & dtRes.Rows(Total)("PRODUCTO").Trim() & "", vbInformation, "Negativos")
+                    MsgBox("Cantidad negativa encontrada en fecha " & CDate(FechaIngreso).AddDays(-1).ToShortDateString & vbCrLf & "para el producto " & dtRes.Rows(i)("PRODUCTO").Trim() & "", vbInformation, "Negativos")
                 End If
-                CantidadIngreso = dtRes.Rows(Total)("CANTIDAD")
+                CantidadIngreso = dtRes.Rows(i)("CANTIDAD")
 
-                Precio = dtRes.Rows(Total)("COSTO")
+                Precio = dtRes.Rows(i)("COSTO")
                 Select Case Stock
                     Case 0
                         CostoPromedio = Precio.ToString(formato)
@@ -71,7 +71,7 @@ Partial Public Class Funcion
                 If (Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & CODPRODUCTO & " ---", "", "")) = 0 Then
                     sql = "   INSERT COSTOPROMEDIO (CODPRODUCTO, FECHA, CODSUCURSAL, COSTOPROMEDIO, CODUSUARIO, CODEMPRESA, FECGRA) 
    VALUES(" & CODPRODUCTO & ", '" & CDate("01/" & CDate(FechaIngreso).Month & "/" & CDate(FechaIngreso).Year).ToShortDateString & "', 
-   " & dtRes.Rows(Total)("CODSUCURSAL") & ", " & CostoPromedio & ", " & codUsuario & ", " & codEmpresa & ", GETDATE()) " & vbCrLf
+   " & dtRes.Rows(i)("CODSUCURSAL") & ", " & CostoPromedio & ", " & codUsuario & ", " & codEmpresa & ", GETDATE()) " & vbCrLf
                     ser.Abrir(cnn)
                     cmd.Connection = cnn
                     cmd.CommandText = sql
@@ -96,7 +96,7 @@ Partial Public Class Funcion
  BEGIN 
    INSERT COSTOPROMEDIO (CODPRODUCTO, FECHA, CODSUCURSAL, COSTOPROMEDIO, CODUSUARIO, CODEMPRESA, FECGRA) 
    VALUES(" & CODPRODUCTO & ", '" & FechaIngreso & "', 
-   " & dtRes.Rows(Total)("CODSUCURSAL") & ", " & CostoPromedio & ", " & codUsuario & ", " & codEmpresa & ", GETDATE()) " & vbCrLf & " END "
+   " & dtRes.Rows(i)("CODSUCURSAL") & ", " & CostoPromedio & ", " & codUsuario & ", " & codEmpresa & ", GETDATE()) " & vbCrLf & " END "
                 cmd.CommandText = sql
                 cmd.ExecuteNonQuery()
                 ser.Cerrar(cnn)
@@ -186,17 +186,17 @@ Partial Public Class Funcion
     End Function
     Public Function cdcpartir(ByVal str As String) As String
         If str.Length = 44 Then
-            Dim arrayast As New ArrayList
-            Dim urls As String = ""
+            Dim grupos As New ArrayList
+            Dim resultado As String = ""
             Dim largo As Integer = str.Length
             Dim x As Integer
             For x = 4 To largo Step 4
-                arrayast.Add(str.Substring(x - 4, 4) & " ")
+                grupos.Add(str.Substring(x - 4, 4) & " ")
             Next
-            For Each url As String In arrayast
-                urls = urls & url
+            For Each grupo As String In grupos
+                resultado = resultado & grupo
             Next
-            cdcpartir = urls
+            cdcpartir = resultado
         Else
             cdcpartir = ""
         End If
@@ -223,11 +223,11 @@ Public Class Sistema
     'TOMA EL NOMBRE DEL EJECUTABLE
     Public Function AppExeName(Optional ByVal fullPath As Boolean = False) As String
         AppExeName = Assembly.GetCallingAssembly.Location
-        Dim Dllo As FileInfo = New FileInfo(AppExeName)
+        Dim archivo As FileInfo = New FileInfo(AppExeName)
         If fullPath Then
-            AppExeName = Dllo.FullName
+            AppExeName = archivo.FullName
         Else
-            AppExeName = Dllo.Name
+            AppExeName = archivo.Name
         End If
     End Function
     'TOMA EL DIRECTORIO DONDE SE ENCUENTRA LA DLL
@@ -240,11 +240,11 @@ Public Class Sistema
     'TOMA EL NOMBRE DE LA DLL
     Public Function DLLName(Optional ByVal fullPath As Boolean = False) As String
         DLLName = Assembly.GetExecutingAssembly.Location
-        Dim Dllo As FileInfo = New FileInfo(DLLName)
+        Dim archivo As FileInfo = New FileInfo(DLLName)
         If fullPath Then
-            DLLName = Dllo.FullName
+            DLLName = archivo.FullName
         Else
-            DLLName = Dllo.Name
+            DLLName = archivo.Name
         End If
     End Function
 
