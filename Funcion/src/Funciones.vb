@@ -63,7 +63,7 @@ Partial Public Class Funcion
                     Case Is < 0
                         CostoPromedio = Precio.ToString(formato)
                     Case Is > 0
-                        CostoPromedio = CDec(Math.Round(((Stock * CostoAnt) + (CantidadIngreso * Precio)) / (Stock + CantidadIngreso), 5)).ToString(formato)
+                        CostoPromedio = Math.Round(((Stock * CostoAnt) + (CantidadIngreso * Precio)) / (Stock + CantidadIngreso), 5).ToString(formato)
                 End Select
                 CostoPromedio = CostoPromedio.Replace(".", "")
                 'ESTA ES LA FUNCIONALIDAD PARA PONER GUARANAES EL COSTO PROMEDIO
