@@ -124,7 +124,6 @@ Partial Public Class Funcion
     Function TarjetaDE() As DataSet
         Dim dts As New DataTable("Table")
         ' Inicializamos el Sql CONEXION         
-        cnn = New SqlConnection
         cnn = ser.Abrir
         sql = ""
         sql = "select rtrim(DESTIPOTARJETADE) as Nombre, CODTIPOTARJETADE as Codigo from TIPOTARJETADE  ORDER BY CODIGO"
@@ -145,7 +144,6 @@ Partial Public Class Funcion
     Function TipoPagoDE() As DataSet
         Dim dts As New DataTable("Table")
         ' Inicializamos el Sql CONEXION         
-        cnn = New SqlConnection
         cnn = ser.Abrir
         sql = ""
         sql = "select rtrim(DESTIPOPAGODE) as Nombre, CODTIPOPAGODE as Codigo from TIPOPAGODE  ORDER BY CODIGO"
@@ -166,7 +164,6 @@ Partial Public Class Funcion
     Function Procesadora() As DataSet
         Dim dts As New DataTable("Table")
         ' Inicializamos el Sql CONEXION         
-        cnn = New SqlConnection
         cnn = ser.Abrir
         sql = ""
         sql = "select rtrim(DESPROCESADORATARJETA) as Nombre, CODPROCESADORATARJETA as Codigo from PROCESADORATARJETA  ORDER BY CODIGO"
