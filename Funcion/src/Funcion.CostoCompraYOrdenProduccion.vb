@@ -71,8 +71,6 @@ Partial Public Class Funcion
                 CantidadComprada = dt.Rows(i).Item("CANTIDADCOMPRADA")
                 CostoCompraMonProducto = dt.Rows(i).Item("COSTOCOMPRAMONPRODUCTO")
                 STOCK = CalcularStockAntesFecha(codProducto, fechaCompra, codEmpresa, CODPOLLITO, CODPOLLO, 0)
-                If STOCK < 0 Then
-                End If
                 If Validar_Tabla("CODPRODUCTO", "COSTOPROMEDIO", "CODPRODUCTO = " & codProducto & " AND FECHA < CAST('" & fechaCompra & "' AS DATETIME) ---", "", "") = 0 Then
                     costoAnterior = CalcularCostoAnterior(codProducto, fechaCompra, codMonedaProducto, cotizacionFecha)
                 Else
